@@ -1,0 +1,66 @@
+Imports GdPicture
+
+Public Class frmSavePDFSilent
+
+    ''' <summary>
+    ''' The conversion runs before the form is shown, and the form closes as soon as it returns, so
+    ''' this path never waits for user input.
+    ''' </summary>
+    Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+        tifToPDF(TIFOutFile, PDFOutFile)
+        Me.Close()
+    End Sub
+
+    Private Sub tifToPDF(ByVal inFile As String, ByVal outFile As String)
+        Try
+            Dim gdPictureObject As New GdPictureImaging
+
+            gdPictureObject.SetLicenseNumberUpgrade("YOUR-LICENSE-KEY", "YOUR-UPGRADE-KEY")
+
+            ' The PDF title is the output file name without its extension, e.g. "plan".
+            Dim title As String = System.IO.Path.GetFileNameWithoutExtension(outFile)
+            Dim res As Integer
+            Dim imageId As String
+
+            imageId = gdPictureObject.CreateGdPictureImageFromFile(inFile)
+            res = gdPictureObject.SaveAsPDF(imageId, outFile, False,
+                                            title,
+                                            "Contoso Imaging Tool",
+                                            "Contoso Ltd.",
+                                            "",
+                                            "Contoso Ltd.")
+
+            gdPictureObject.ClearGdPicture()
+
+        Catch exception As Exception
+            ' Any failure only shows a message; callers still close the form afterwards.
+            MsgBox("Error converting to PDF " & Err.Description)
+        End Try
+    End Sub
+
+    Private Sub ButtonX1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonX1.Click
+        Dim fn As String
+        Dim outFile As String
+
+        fn = IO.Path.GetFileNameWithoutExtension(txtBoxPDFFile.Text)
+
+        ' Replaces the last three characters with "pdf", so a three-letter extension is assumed,
+        ' e.g. "C:\dwg\plan.tif" becomes "C:\dwg\plan.pdf".
+        outFile = Microsoft.VisualBasic.Left(txtBoxPDFFile.Text, txtBoxPDFFile.Text.Length - 3) & "pdf"
+
+        tifToPDF(txtBoxPDFFile.Text, outFile)
+
+        Me.Close()
+
+    End Sub
+
+    Private Sub chkApplyPassword_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkApplyPassword.CheckedChanged
+        txtPassword.Enabled = chkApplyPassword.Checked
+        txtConfirm.Enabled = txtPassword.Enabled
+    End Sub
+
+    Private Sub PictureBox1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PictureBox1.Click
+        System.Diagnostics.Process.Start("http://www.vendor.example/")
+    End Sub
+
+End Class
