@@ -242,10 +242,10 @@ Public Class frmOpenPDF
             Else
                 sMonth = Month(CurDate)
             End If
-            If Day(CurDate) < 10 Then
-                sDay = "0" & Day(CurDate)
+            If DateAndTime.Day(CurDate) < 10 Then
+                sDay = "0" & DateAndTime.Day(CurDate)
             Else
-                sDay = Day(CurDate)
+                sDay = DateAndTime.Day(CurDate)
             End If
             sDate = Year(CurDate) & "-" & sMonth & "-" & sDay
             sTime = Format(Now, "HHmmssfff")
@@ -374,10 +374,10 @@ TryHighDensity:
             Else
                 sMonth = Month(CurDate)
             End If
-            If Day(CurDate) < 10 Then
-                sDay = "0" & Day(CurDate)
+            If DateAndTime.Day(CurDate) < 10 Then
+                sDay = "0" & DateAndTime.Day(CurDate)
             Else
-                sDay = Day(CurDate)
+                sDay = DateAndTime.Day(CurDate)
             End If
             sDate = Year(CurDate) & "-" & sMonth & "-" & sDay
             sTime = Format(Now, "HHmmssfff")
@@ -567,10 +567,10 @@ TryHighDensity:
             Else
                 sMonth = Month(CurDate)
             End If
-            If Day(CurDate) < 10 Then
-                sDay = "0" & Day(CurDate)
+            If DateAndTime.Day(CurDate) < 10 Then
+                sDay = "0" & DateAndTime.Day(CurDate)
             Else
-                sDay = Day(CurDate)
+                sDay = DateAndTime.Day(CurDate)
             End If
             sDate = Year(CurDate) & "-" & sMonth & "-" & sDay
             sTime = Format(Now, "HHmmssfff")
@@ -633,10 +633,10 @@ TryHighDensity:
             Else
                 sMonth = Month(CurDate)
             End If
-            If Day(CurDate) < 10 Then
-                sDay = "0" & Day(CurDate)
+            If DateAndTime.Day(CurDate) < 10 Then
+                sDay = "0" & DateAndTime.Day(CurDate)
             Else
-                sDay = Day(CurDate)
+                sDay = DateAndTime.Day(CurDate)
             End If
             sDate = Year(CurDate) & "-" & sMonth & "-" & sDay
             sTime = Format(Now, "HHmmssfff")

@@ -271,10 +271,10 @@ Public Class frmOpenPDF
             Else
                 M1 = Month(myDate)
             End If
-            If Day(myDate) < 10 Then
-                D1 = "0" & Day(myDate)
+            If DateAndTime.Day(myDate) < 10 Then
+                D1 = "0" & DateAndTime.Day(myDate)
             Else
-                D1 = Day(myDate)
+                D1 = DateAndTime.Day(myDate)
             End If
 
             DateString = CStr(Year(myDate)) + "-" + M1 + "-" + D1
@@ -426,10 +426,10 @@ Public Class frmOpenPDF
             Else
                 M1 = Month(myDate)
             End If
-            If Day(myDate) < 10 Then
-                D1 = "0" & Day(myDate)
+            If DateAndTime.Day(myDate) < 10 Then
+                D1 = "0" & DateAndTime.Day(myDate)
             Else
-                D1 = Day(myDate)
+                D1 = DateAndTime.Day(myDate)
             End If
 
             DateString = CStr(Year(myDate)) + "-" + M1 + "-" + D1
@@ -635,10 +635,10 @@ Public Class frmOpenPDF
             Else
                 M1 = Month(myDate)
             End If
-            If Day(myDate) < 10 Then
-                D1 = "0" & Day(myDate)
+            If DateAndTime.Day(myDate) < 10 Then
+                D1 = "0" & DateAndTime.Day(myDate)
             Else
-                D1 = Day(myDate)
+                D1 = DateAndTime.Day(myDate)
             End If
 
             DateString = CStr(Year(myDate)) + "-" + M1 + "-" + D1
@@ -718,10 +718,10 @@ Public Class frmOpenPDF
             Else
                 M1 = Month(myDate)
             End If
-            If Day(myDate) < 10 Then
-                D1 = "0" & Day(myDate)
+            If DateAndTime.Day(myDate) < 10 Then
+                D1 = "0" & DateAndTime.Day(myDate)
             Else
-                D1 = Day(myDate)
+                D1 = DateAndTime.Day(myDate)
             End If
 
             DateString = CStr(Year(myDate)) + "-" + M1 + "-" + D1

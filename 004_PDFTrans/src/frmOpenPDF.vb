@@ -231,10 +231,10 @@ Partial Public Class frmOpenPDF
             Else
                 sMonth = Month(dtTime)
             End If
-            If Day(dtTime) < 10 Then
-                sDay = "0" & Day(dtTime)
+            If DateAndTime.Day(dtTime) < 10 Then
+                sDay = "0" & DateAndTime.Day(dtTime)
             Else
-                sDay = Day(dtTime)
+                sDay = DateAndTime.Day(dtTime)
             End If
             st = Year(dtTime) & "-" & sMonth & "-" & sDay
             stTime = Format(Now, "HHmmssfff")
@@ -351,10 +351,10 @@ Partial Public Class frmOpenPDF
             Else
                 sMonth = Month(dtTime)
             End If
-            If Day(dtTime) < 10 Then
-                sDay = "0" & Day(dtTime)
+            If DateAndTime.Day(dtTime) < 10 Then
+                sDay = "0" & DateAndTime.Day(dtTime)
             Else
-                sDay = Day(dtTime)
+                sDay = DateAndTime.Day(dtTime)
             End If
             st = Year(dtTime) & "-" & sMonth & "-" & sDay
             stTime = Format(Now, "HHmmssfff")
@@ -553,9 +553,9 @@ Partial Public Class frmOpenPDF
                 Dim myString As String
                 myString = LCase(foundfile)
                 ' GetFiles searches only the top level of LocalApplicationData. The leading
-                ' backslash makes the fixed prefix match only at the start of a file name, and
+                ' directory separator makes the fixed prefix match only at the start of a file name, and
                 ' lowering the path makes the match case-insensitive.
-                If InStr(myString, "\bridavik-") > 0 Then 'it's a temp file, so delete
+                If InStr(myString, Path.DirectorySeparatorChar & "bridavik-") > 0 Then 'it's a temp file, so delete
 
                     ' A file that cannot be deleted, such as one still open, throws out of this
                     ' handler and leaves the remaining files in place.

@@ -1,0 +1,50 @@
+''' <summary>
+''' Plays the user: each step acts on the next window that opens (the main form, a file or
+''' folder dialog, a message box) while the code under test waits in its message loop.
+''' </summary>
+Friend Module UI
+    Private ReadOnly steps As New Queue(Of Action(Of Form))
+    Private lastForm As Form
+    Private WithEvents pump As Timer
+
+    ''' <summary>Queues the steps; call on the thread that then runs the form or dialog.</summary>
+    Sub Expect(ParamArray actions() As Action(Of Form))
+        For Each a In actions
+            steps.Enqueue(a)
+        Next
+        lastForm = Nothing
+        If pump Is Nothing Then pump = New Timer With {.Interval = 200}
+        pump.Start()
+    End Sub
+
+    Private Sub pump_Tick(sender As Object, e As EventArgs) Handles pump.Tick
+        If steps.Count = 0 Then pump.Stop() : Return
+        If Application.OpenForms.Count = 0 Then Return
+        Dim top = Application.OpenForms(Application.OpenForms.Count - 1)
+        If top Is lastForm OrElse Not top.Visible Then Return
+        lastForm = top
+        steps.Dequeue()(top)
+    End Sub
+
+    ''' <summary>Types a path into an Open or Save dialog and confirms it.</summary>
+    Function ChooseFile(path As String) As Action(Of Form)
+        Return Sub(f)
+                   FindControl(f, GetType(ComboBox), "").Text = path
+                   CType(FindControl(f, GetType(Button), If(f.Text = "Open", "Open", "Save")), Button).PerformClick()
+               End Sub
+    End Function
+
+    ''' <summary>Clicks the button of that text (Yes, No, OK, Cancel).</summary>
+    Function Press(text As String) As Action(Of Form)
+        Return Sub(f) CType(FindControl(f, GetType(Button), text), Button).PerformClick()
+    End Function
+
+    Function FindControl(parent As Control, type As Type, text As String) As Control
+        For Each c As Control In parent.Controls
+            If c.GetType() Is type AndAlso c.Text = text Then Return c
+            Dim inner = FindControl(c, type, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+End Module
