@@ -196,7 +196,7 @@ Public Class frmOpenPDF
         OpenFileDialog1.Multiselect = False
 
 
-        If (OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK) Then
+        If (OpenFileDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK) Then
             txtBoxPDFFile.Text = OpenFileDialog1.FileName
             GdViewer1.SetLicenseNumber("YOUR-GDPICTURE-LICENSE-KEY")
             viewerID = GdViewer1.DisplayFromFile(txtBoxPDFFile.Text)

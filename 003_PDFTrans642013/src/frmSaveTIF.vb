@@ -41,7 +41,7 @@ Public Class frmSaveTIF
 
         ' The save dialog runs inside Load and the form closes right after, so it is never shown.
         ' The flag set here decides in FormClosed whether any commands are sent.
-        If SaveFileDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
+        If SaveFileDialog1.ShowDialog = System.Windows.Forms.DialogResult.OK Then
 
             txtBoxPDFFile.Text = SaveFileDialog1.FileName
 

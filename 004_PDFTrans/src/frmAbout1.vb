@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' The About box: product name, version, OK.
 ''' </summary>
