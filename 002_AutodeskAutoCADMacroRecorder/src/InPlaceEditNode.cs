@@ -271,7 +271,7 @@ namespace Autodesk.AutoCAD.MacroRecorder {
         }
         protected override InvokeStatus InvokeImp() {
             InvokeStatus res = this.CheckCanInvoke();
-            if (res != InvokeStatus.Succeeded) {
+            if (res != InvokeStatus.OK) {
                 return res;
             }
             // The helper restores IPEMODE when the block ends, so the value forced below only
@@ -390,7 +390,7 @@ namespace Autodesk.AutoCAD.MacroRecorder {
         }
         protected override InvokeStatus InvokeImp() {
             InvokeStatus res = this.CheckCanInvoke();
-            if (res != InvokeStatus.Succeeded) {
+            if (res != InvokeStatus.OK) {
                 return res;
             }
             // IPEMODE is not changed here, only saved and restored, so whatever the recorded steps

@@ -165,7 +165,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
 
                             proxy.StopPlayback();
 
-                            if (ret != InvokeStatus.eInvokeCompleted)
+                            if (ret != InvokeStatus.OK)
                             {
                                 IPEEventManager.Instance().invokeSetIPEMacroMode(0);
                                 CmdUtil.CancelAllNestedCommands(); // Cancel the deferred command

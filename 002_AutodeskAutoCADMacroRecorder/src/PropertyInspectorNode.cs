@@ -214,7 +214,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
         protected string m_valueAsString = string.Empty;
         protected int m_mode;
 
-        public PropertyInspectorNode(object host, object value, int mode)
+        public PropertyInspectorNode(object host, object value, int mode = 0)
         {
             IAcPiPropertyIdentifier iid = host as IAcPiPropertyIdentifier;
             if (iid == null)

@@ -179,7 +179,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
         public void StartRecording()
         {
             if ( ((int) RecorderServices.Instance().RecorderFlags & 
-                                    (int) RecorderFlags.DISABLE_RECORDING) > 0)
+                                    (int) RecorderFlags.DisableRecording) > 0)
                 throw new InvalidOperationException("Recording is disabled");
 
             // The skip count is reset before the state checks, so even a rejected call clears it.

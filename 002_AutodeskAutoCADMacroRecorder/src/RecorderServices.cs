@@ -310,7 +310,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
             if (errObject == null)
                 return InvokeStatus.Cancel;
 
-            if (errObject.Severity == ErrorSeverity.Error)
+            if (errObject.Severity == ErrorType.Error)
                 return InvokeStatus.Cancel;
 
             return errObject.HandleIt(bfromOPM);

@@ -79,7 +79,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
       // straight back without running the command.
       InvokeStatus nRet = CheckCanInvoke();
 
-      if (nRet != InvokeStatus.Continue)
+      if (nRet != InvokeStatus.OK)
         return nRet; // cannot invoke
 
       // note: we always have a document, because we check in CheckCanInvoke() earlier

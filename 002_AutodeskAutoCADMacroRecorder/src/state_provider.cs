@@ -219,7 +219,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
         /// <summary>
         /// Types that do not implement IStateProvider are skipped without an error.
         /// </summary>
-        public StateProvidersAttribute(Type[] providers)
+        public StateProvidersAttribute(params Type[] providers)
         {
             foreach (Type t in providers)
             {
