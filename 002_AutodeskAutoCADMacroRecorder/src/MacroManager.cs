@@ -586,6 +586,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
             if (!m_proxiesColl.ContainsKey(proxy.Name))
             {
                 AddMacro(proxy);
+                RegisterMacroAsCommand(proxy.Name);
             }
             return GetMacro(proxy.Name, true);
         }
@@ -606,6 +607,19 @@ namespace Autodesk.AutoCAD.MacroRecorder
 
         public void SaveMacroAs(string filename, IMacroNode macro)
         {
+            if (macro == null) throw new ArgumentNullException("Invalid macro");
+
+            MacroProxy proxy = GetProxy(macro);
+            if (proxy == null)
+            {
+                // A copy (CopyMacro) is hooked already; AddMacro hooks it again.
+                ((MacroNode)macro).NodeModified -= new NodeModifiedEventHandler(macro_NodeModified);
+                proxy = new MacroProxy(macro, true);
+                AddMacro(proxy);
+            }
+            proxy.Name = Path.GetFileNameWithoutExtension(filename);
+            proxy.PathName = Path.GetFullPath(filename);
+            proxy.Save(SaveMacroFlag.Create);
         }
 
         public MacroNameStatus ValidateMacroName(string name)

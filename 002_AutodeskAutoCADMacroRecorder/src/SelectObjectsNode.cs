@@ -134,7 +134,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
         public bool UseInferredSelection
         {
             get { return m_useInferredSelection && this.CanUseInferredSelection; }
-            set { m_useInferredSelection = value; }
+            set { m_useInferredSelection = value; FireNodeModified(); }
         }
 
         #endregion        

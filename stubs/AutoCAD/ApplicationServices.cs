@@ -45,8 +45,17 @@ namespace Autodesk.AutoCAD.ApplicationServices.Core
         public static object GetSystemVariable(string name)
         {
             object value;
-            return systemVariables.TryGetValue(name, out value) ? value : null;
+            if (!systemVariables.TryGetValue(name, out value))
+                return null;
+            ReadSystemVariable(name, ref value);
+            return value;
         }
+
+        /// <summary>A variable whose value another part of the host computes when it is read (CMDACTIVE).</summary>
+        static partial void ReadSystemVariable(string name, ref object value);
+
+        /// <summary>A value another part of the host accepts only when it names something (CTAB, CVPORT): else InvalidInput.</summary>
+        static partial void CheckSystemVariable(string name, ref object value);
 
         /// <summary>
         /// Stores the value converted to the variable's type, then raises SystemVariableChanged.
@@ -66,6 +75,7 @@ namespace Autodesk.AutoCAD.ApplicationServices.Core
             {
                 throw new Runtime.Exception(Runtime.ErrorStatus.InvalidInput);
             }
+            CheckSystemVariable(name, ref value);
             systemVariables[name] = value;
             var handler = SystemVariableChanged;
             if (handler != null)

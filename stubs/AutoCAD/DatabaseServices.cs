@@ -140,6 +140,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         /// <summary>Whether a pick at the point finds this entity; text is found at its insertion point.</summary>
         internal virtual bool IsHitBy(Point3d point, double aperture) { return false; }
+
+        /// <summary>The lowest and highest corners of the entity (for Window and Crossing); false when it has none.</summary>
+        internal virtual bool GetExtents(out Point3d min, out Point3d max)
+        {
+            min = max = new Point3d();
+            return false;
+        }
     }
 
     public enum AttachmentPoint

@@ -74,16 +74,19 @@ namespace Autodesk.AutoCAD.EditorInput
 
         /// <summary>
         /// Reads one answer after showing the message. Enter alone gives the default value when
-        /// one is used; a cancel (^C, or the end of the input) gives Cancel.
+        /// one is used; a cancel (^C, or the end of the input) gives Cancel. The drawing's command
+        /// line monitor hears the answer (InputEnded, String).
         /// </summary>
         public PromptResult GetString(PromptStringOptions options)
         {
+            var monitor = Internal.PreviousInput.CommandLineMonitorServices.Instance().GetCommandLineMonitor(Document);
+            monitor.SetPrompt(options.Message, null, Internal.PreviousInput.InputControlFlags.None);
             string text = CommandLine.ReadInput(options.Message, options.AllowSpaces);
-            if (text == null)
-                return new PromptResult(PromptStatus.Cancel, null);
-            if (text.Length == 0 && options.UseDefaultValue)
+            if (text != null && text.Length == 0 && options.UseDefaultValue)
                 text = options.DefaultValue;
-            return new PromptResult(PromptStatus.OK, text);
+            var result = text == null ? new PromptResult(PromptStatus.Cancel, null) : new PromptResult(PromptStatus.OK, text);
+            monitor.RaiseInputEnded(text, Internal.PreviousInput.InputModes.String, result.Status);
+            return result;
         }
     }
 }

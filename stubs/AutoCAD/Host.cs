@@ -323,15 +323,19 @@ namespace Autodesk.AutoCAD.Host
         }
 
         /// <summary>
-        /// Runs a command by name ("_" and "." before it are dropped), or sets the system
-        /// variable of that name; an unknown name is reported.
+        /// Runs a command by name ("_", "." and "'" before it are dropped), or sets the system
+        /// variable of that name; a point at `Command: ` picks (PickAtCommand); an unknown name is reported.
         /// </summary>
         public static void Execute(string name)
         {
-            name = name.TrimStart('_', '.');
+            name = name.TrimStart('_', '.', '\'');
             HostCommand command = FindCommand(name);
             if (command == null && Application.IsSystemVariable(name))
                 command = new HostCommand { GlobalName = name.ToUpperInvariant(), Action = () => SetVariable(name) };
+            if (command == null && active.Count == 0 && PickAtCommand(name))
+                return;
+            if (command == null && active.Count == 0 && ViewCommands.UiAction(name))
+                return;
             if (command == null)
             {
                 Raise(UnknownCommand, name.ToUpperInvariant());
@@ -351,6 +355,10 @@ namespace Autodesk.AutoCAD.Host
             }
             catch (System.Exception e)
             {
+                // A command it left waiting for input is cancelled.
+                Fiber self = Fiber.Current ?? Fiber.Main;
+                while (self.Child != null)
+                    RunItems(new object[] { null });
                 cancelled.Remove(command);
                 WriteLine("Command " + command.GlobalName + " failed: " + e);
                 Raise(CommandFailed, command.GlobalName);
@@ -409,11 +417,11 @@ namespace Autodesk.AutoCAD.Host
             return status;
         }
 
-        /// <summary>Sets the system variable typed as a command from the next answer.</summary>
+        /// <summary>Sets the system variable typed as a command from the next answer (heard by the command line monitor).</summary>
         static void SetVariable(string name)
         {
             object value = Application.GetSystemVariable(name);
-            string text = ReadInput("Enter new value for " + name.ToUpperInvariant() + " <" + Convert.ToString(value, CultureInfo.InvariantCulture) + ">: ", false);
+            string text = ViewCommands.HeardInput("Enter new value for " + name.ToUpperInvariant() + " <" + Convert.ToString(value, CultureInfo.InvariantCulture) + ">: ");
             if (string.IsNullOrEmpty(text))
                 return;
             try
@@ -431,6 +439,12 @@ namespace Autodesk.AutoCAD.Host
         /// <summary>More built-in commands from other files of the host.</summary>
         static partial void AddCommands();
 
+        /// <summary>The drawing commands (DrawingCommands.cs).</summary>
+        static partial void AddDrawingCommands();
+
+        /// <summary>The view, layout, UCS and text commands (ViewCommands.cs).</summary>
+        static partial void AddViewCommands();
+
         internal static void AddBuiltInCommands()
         {
             AddCommand("ACAD_MAIN", "SETVAR", "SETVAR", CommandFlags.Modal, SetVar);
@@ -438,11 +452,13 @@ namespace Autodesk.AutoCAD.Host
             AddCommand("ACAD_MAIN", "GSAVE", "GSAVE", CommandFlags.Modal, GSave);
             AddCommand("ACAD_MAIN", "QUIT", "QUIT", CommandFlags.Modal, () => quit = true);
             AddCommands();
+            AddDrawingCommands();
+            AddViewCommands();
         }
 
         static void SetVar()
         {
-            string name = ReadInput("Enter variable name: ", false);
+            string name = ViewCommands.HeardInput("Enter variable name: ");
             if (string.IsNullOrEmpty(name))
                 return;
             if (Application.IsSystemVariable(name))

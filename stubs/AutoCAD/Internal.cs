@@ -210,7 +210,8 @@ namespace Autodesk.AutoCAD.Internal
 
         /// <summary>
         /// Makes the command name run the LISP function, as "(C:NAME)" typed at the command line;
-        /// a null function removes the command.
+        /// a null function removes the command. A function the host does not know (DEFUN keeps
+        /// C:NAME as a command) throws.
         /// </summary>
         public static void RegisterLispCommand(string globalName, string lispFunction)
         {
@@ -219,6 +220,8 @@ namespace Autodesk.AutoCAD.Internal
                 CommandLine.RemoveCommand(null, globalName);
                 return;
             }
+            if (CommandLine.FindCommand(lispFunction) == null)
+                throw new Runtime.Exception(Runtime.ErrorStatus.InvalidInput);
             string expression = "(" + lispFunction + ")";
             CommandLine.AddCommand(null, globalName, globalName, CommandFlags.Modal, () => CommandLine.Execute(expression));
         }
@@ -247,10 +250,10 @@ namespace Autodesk.AutoCAD.Internal
             }
         }
 
-        /// <summary>The property palette's window: the host has no windows (zero).</summary>
+        /// <summary>The property palette's window: a handle of the stand-in's own (the host shows no windows).</summary>
         public static IntPtr GetOpmWindow()
         {
-            return IntPtr.Zero;
+            return ViewCommands.OpmWindow;
         }
 
         /// <summary>The quick-properties window: none (zero).</summary>
@@ -310,14 +313,16 @@ namespace Autodesk.AutoCAD.Internal
         {
         }
 
-        /// <summary>Makes the next viewport current: the drawing has one viewport.</summary>
+        /// <summary>Makes the next viewport current (Ctrl+R; see VPORTS).</summary>
         public static void ViewportCycle()
         {
+            ViewCommands.CycleViewport();
         }
 
-        /// <summary>Makes the viewport at the screen point current: the drawing has one viewport.</summary>
+        /// <summary>Makes the viewport at the screen point current (see VPORTS).</summary>
         public static void ViewportChange(int x, int y)
         {
+            ViewCommands.ViewportAt(x, y);
         }
     }
 

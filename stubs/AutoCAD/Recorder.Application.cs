@@ -29,6 +29,7 @@ namespace Autodesk.AutoCAD.ApplicationServices.Core
             table["ACTPATH"] = "";
             table["ACTRECPATH"] = Path.Combine(HostApplicationServices.Current.RoamableRootFolder, "ActionRecorder");
             table["CMDACTIVE"] = (short)0;
+            table["CIRCLERAD"] = 0.0;
             table["CVPORT"] = (short)2;
             table["DYNMODE"] = (short)3;
             table["IPEMODE"] = (short)1;

@@ -159,7 +159,8 @@ namespace Autodesk.AutoCAD.EditorInput
 
         /// <summary>
         /// A point typed as "x,y" or "x,y,z", or relative to LASTPOINT as "@dx,dy[,dz]"; Enter gives
-        /// None, a cancel gives Cancel, other text asks again. A point becomes LASTPOINT.
+        /// None, a cancel gives Cancel, other text asks again. A point becomes LASTPOINT. Points are in
+        /// the UCS; the monitor hears them in world coordinates.
         /// </summary>
         public PromptPointResult GetPoint(PromptPointOptions options)
         {
@@ -182,7 +183,7 @@ namespace Autodesk.AutoCAD.EditorInput
                 else
                     CommandLine.WriteLine("Invalid point.");
             }
-            monitor.RaiseInputEnded(result.Status == PromptStatus.OK ? (object)result.Value : result.StringResult, InputModes.Point, result.Status);
+            monitor.RaiseInputEnded(result.Status == PromptStatus.OK ? (object)result.Value.TransformBy(ucs) : result.StringResult, InputModes.Point, result.Status);
             var handler = PromptedForPoint;
             if (handler != null)
                 handler(this, new PromptPointResultEventArgs(result));
@@ -280,10 +281,13 @@ namespace Autodesk.AutoCAD.EditorInput
         }
 
         /// <summary>
-        /// "Select objects:" until Enter: a point picks the entity there, ALL, L(ast) and P(revious)
-        /// select those, and a selection set fed by RunCommand (read as "{handle,...}") selects its
-        /// objects. Enter ends: OK with the objects, Error when there are none; a cancel gives
-        /// Cancel. SingleOnly ends after the first selection.
+        /// "Select objects:" until Enter: a point picks the entity there (on nothing, with PICKAUTO's
+        /// bit 1, it starts a box: a window to the right, crossing to the left), W(indow) and
+        /// C(rossing) ask for two corners, ALL, L(ast) and P(revious) select those, and a selection
+        /// set fed by RunCommand (read as "{handle,...}") selects its objects. Enter ends: OK with
+        /// the objects, Error when there are none; a cancel gives Cancel. SingleOnly ends after the
+        /// first selection. A command the user typed with UsePickSet takes the pickfirst set, if
+        /// any, without asking.
         /// </summary>
         public PromptSelectionResult GetSelection(PromptSelectionOptions options)
         {
@@ -294,7 +298,17 @@ namespace Autodesk.AutoCAD.EditorInput
             monitor.LastNotifiedSSGetCount = 0;
             var selected = new List<ObjectId>();
             PromptStatus status = PromptStatus.OK;
-            while (true)
+            HostCommand command = CommandLine.ActiveCommands.LastOrDefault();
+            SelectionSet pickfirst = LiveSelection(impliedSelection);
+            bool ask = true;
+            if (CommandLine.Fiber.Current == null && command != null && (command.Flags & Runtime.CommandFlags.UsePickSet) != 0
+                && pickfirst != null && pickfirst.Count > 0)
+            {
+                selected.AddRange(pickfirst.GetObjectIds());
+                impliedSelection = null;
+                ask = false;
+            }
+            while (ask)
             {
                 monitor.SetPrompt("Select objects: ", null, InputControlFlags.None);
                 string text = CommandLine.ReadInput("Select objects: ", false);
@@ -383,15 +397,63 @@ namespace Autodesk.AutoCAD.EditorInput
                 if (previous != null)
                     ids.AddRange(previous.GetObjectIds());
             }
+            else if (word == "W" || word == "WINDOW" || word == "C" || word == "CROSSING")
+            {
+                Point3d corner;
+                if (!ReadCorner("Specify first corner: ", out point) || !ReadCorner("Specify opposite corner: ", out corner))
+                    return null;
+                bool crossing = word.StartsWith("C");
+                operation = new SelectOperationEventArgs(crossing ? SelectionMode.CrossingWindow : SelectionMode.Window, new Point3dCollection(new[] { point, corner }), true, crossing);
+                ids.AddRange(InBox(point, corner, crossing));
+            }
             else if (TryParsePoint(text, out point))
             {
-                operation = new SelectOperationEventArgs(SelectionMode.Box, new Point3dCollection(new[] { point }), true, false);
                 Entity hit = EntityAt(point);
-                if (hit != null)
-                    ids.Add(hit.ObjectId);
+                if (hit != null || (Convert.ToInt32(Application.GetSystemVariable("PICKAUTO")) & 1) == 0)
+                {
+                    operation = new SelectOperationEventArgs(SelectionMode.Box, new Point3dCollection(new[] { point }), true, false);
+                    if (hit != null)
+                        ids.Add(hit.ObjectId);
+                    return ids;
+                }
+                Point3d corner;
+                if (!ReadCorner("Specify opposite corner: ", out corner))
+                    return null;
+                bool crossing = corner.X < point.X;
+                operation = new SelectOperationEventArgs(SelectionMode.Box, new Point3dCollection(new[] { point, corner }), true, crossing);
+                ids.AddRange(InBox(point, corner, crossing));
             }
             else
                 return null;
+            return ids;
+        }
+
+        /// <summary>
+        /// A corner of a selection box (the opposite one raises PromptedForCorner); false for Enter,
+        /// a cancel or text that is no point.
+        /// </summary>
+        bool ReadCorner(string prompt, out Point3d corner)
+        {
+            string text = CommandLine.ReadInput(prompt, false);
+            corner = new Point3d();
+            if (text == null || !TryParsePoint(text, out corner))
+                return false;
+            if (prompt.StartsWith("Specify opposite"))
+                RaisePromptedForCorner(new PromptPointResult(PromptStatus.OK, corner, text));
+            return true;
+        }
+
+        /// <summary>The entities inside the box (window), or also those crossing it (crossing).</summary>
+        List<ObjectId> InBox(Point3d a, Point3d b, bool crossing)
+        {
+            var ids = new List<ObjectId>();
+            double left = Math.Min(a.X, b.X), right = Math.Max(a.X, b.X), bottom = Math.Min(a.Y, b.Y), top = Math.Max(a.Y, b.Y);
+            Point3d min, max;
+            foreach (Entity entity in Document.Database.Entities)
+                if (!entity.IsErased && entity.GetExtents(out min, out max)
+                    && (crossing ? min.X <= right && max.X >= left && min.Y <= top && max.Y >= bottom
+                                 : min.X >= left && max.X <= right && min.Y >= bottom && max.Y <= top))
+                    ids.Add(entity.ObjectId);
             return ids;
         }
     }
