@@ -17,6 +17,11 @@ Friend Module UI
         pump.Start()
     End Sub
 
+    ''' <summary>Drops the steps no window took, so that they do not act on the next test's windows.</summary>
+    Sub Reset()
+        steps.Clear()
+    End Sub
+
     Private Sub pump_Tick(sender As Object, e As EventArgs) Handles pump.Tick
         If steps.Count = 0 Then pump.Stop() : Return
         If Application.OpenForms.Count = 0 Then Return
@@ -29,15 +34,35 @@ Friend Module UI
     ''' <summary>Types a path into an Open or Save dialog and confirms it.</summary>
     Function ChooseFile(path As String) As Action(Of Form)
         Return Sub(f)
-                   FindControl(f, GetType(ComboBox), "").Text = path
+                   FileNameBox(f).Text = path
                    CType(FindControl(f, GetType(Button), If(f.Text = "Open", "Open", "Save")), Button).PerformClick()
                End Sub
+    End Function
+
+    ''' <summary>The file name box of a file dialog (it may hold a name the code left there).</summary>
+    Private Function FileNameBox(parent As Control) As ComboBox
+        For Each c As Control In parent.Controls
+            If c.GetType() Is GetType(ComboBox) AndAlso CType(c, ComboBox).DropDownStyle <> ComboBoxStyle.DropDownList Then Return c
+            Dim inner = FileNameBox(c)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
     End Function
 
     ''' <summary>Clicks the button of that text (Yes, No, OK, Cancel).</summary>
     Function Press(text As String) As Action(Of Form)
         Return Sub(f) CType(FindControl(f, GetType(Button), text), Button).PerformClick()
     End Function
+
+    ''' <summary>The text of a message box (Mono's MessageBox form keeps it in a private field).</summary>
+    Function MessageText(f As Form) As String
+        Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
+    End Function
+
+    ''' <summary>The mouse leaves the control.</summary>
+    Sub MouseLeave(c As Control)
+        GetType(Control).GetMethod("OnMouseLeave", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+    End Sub
 
     Function FindControl(parent As Control, type As Type, text As String) As Control
         For Each c As Control In parent.Controls

@@ -1,0 +1,68 @@
+Imports System.Reflection
+Imports PDFTrans64
+
+''' <summary>PDFTrans64.dll (001) in the host: each command typed at its command line.</summary>
+Public Class PDFTrans64Tests
+    Private Const PlugIn As String = "PDFTrans64.dll"
+    Private ReadOnly dir As String = TestFiles.NewFolder()
+
+    ''' <summary>The size of the image the viewer shows (the viewer keeps it in a private field).</summary>
+    Private Shared Function Shown(viewer As Control) As Size
+        Dim img = CType(viewer.GetType().GetField("mImage", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(viewer), Image)
+        Return If(img Is Nothing, Size.Empty, img.Size)
+    End Function
+
+    <Fact>
+    Sub GpdfIn64BitProcessSaysPDFTransIsMissingAndCloses()
+        Dim message As String = Nothing
+        UI.Expect(Sub(f)
+                      message = UI.MessageText(f)
+                      UI.Press("OK")(f)
+                  End Sub)
+        Dim transcript = Host.Type(PlugIn, "GPDF")
+        Assert.Equal("PDFTrans was not found in your common files installation folder", message)
+        Assert.DoesNotContain("failed", transcript)
+        Assert.DoesNotContain("FILEDIA", transcript)
+    End Sub
+
+    ''' <summary>
+    ''' The JPG and the form's temp folder both lie in folders whose paths hold a space (a Windows
+    ''' temp folder under "Documents and Settings"): the quoted temp path reaches GATTACH whole.
+    ''' </summary>
+    <Fact>
+    Sub GbinarizeWritesTheTifBesideTheJpgAndAttachesTheTempTif()
+        Dim scans = Path.Combine(dir, "my scans"), temp = Path.Combine(dir, "my temp") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(scans)
+        Directory.CreateDirectory(temp)
+        Dim jpg = Path.Combine(scans, "plan.jpg")
+        File.WriteAllBytes(jpg, TestFiles.Jpeg(400, 300))
+        Using preview As New Bitmap(200, 100)
+            preview.Save(temp & "temp.tif", Imaging.ImageFormat.Tiff)
+        End Using
+        Dim form As frmBinarize = Nothing, browsed As Size, afterLeave As Size
+        UI.Expect(Sub(f)
+                      form = CType(f, frmBinarize)
+                      GetType(frmBinarize).GetField("aPath", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, temp)
+                      f.BeginInvoke(Sub() form.ButtonX3.PerformClick())
+                  End Sub,
+                  UI.ChooseFile(jpg),
+                  Sub(f)
+                      browsed = Shown(form.GdViewer1)
+                      UI.MouseLeave(form.sldSensitivity)
+                      afterLeave = Shown(form.GdViewer1)
+                      form.ButtonX2.PerformClick()
+                  End Sub)
+        Dim transcript = Host.Type(PlugIn, "GBINARIZE")
+
+        Assert.Equal(New Size(400, 300), browsed)
+        Assert.Equal(New Size(200, 100), afterLeave)
+        Assert.Equal("1 bit, compression 4", PDFTransTests.TiffFormatOf(Path.Combine(scans, "plan.tif")))
+        Assert.True(form.IsDisposed)
+        Host.AssertInOrder(transcript,
+                           "Enter new value for FILEDIA <1>: 0",
+                           "Enter image file name: """ & temp & "temp.tif""",
+                           "Attached image " & temp & "temp.tif: 200 x 100 pixels.",
+                           "Enter new value for FILEDIA <0>: 1")
+        Assert.Equal(1, CInt(Host.Variable("FILEDIA")))
+    End Sub
+End Class
