@@ -150,6 +150,14 @@ Public Class frmBinarize
         On Error GoTo L0
 
         Dim ErrStr As String
+        Dim gdImage1 As New GdPicture.GdPictureImaging
+        gdImage1.SetLicenseNumber("YOUR-GDPICTURE-LICENSE-KEY")
+        Dim noPage As Integer = gdImage1.CreateGdPictureImageFromFile(inImage)
+        gdImage1.TiffSelectPage(noPage, inPage)
+        gdImage1.FxBlackNWhite(noPage, BitonalReduction.Thresholding, inThreshold, 0, inSensitivity)
+        Dim pageList As Integer = gdImage1.TiffCreateMultiPageFromGdPictureImage(noPage)
+        gdImage1.SaveAsTIFF(pageList, aPath & "temp.tif", TiffCompression.TiffCompressionCCITT4)
+        gdImage1.ClearGdPicture()
         Exit Sub
 L0:
         On Error Resume Next

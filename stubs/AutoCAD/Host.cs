@@ -485,7 +485,8 @@ namespace Autodesk.AutoCAD.Host
             Application.DocumentManager.MdiActiveDocument.AttachedImage = path;
         }
 
-        /// <summary>Writes the attached raster image to a file: a copy, or TIFF when the extension differs.</summary>
+        /// <summary>Writes the attached raster image to a file: a copy, or a 32-bit TIFF when the extension differs
+        /// (libgdiplus writes no TIFF from an 8-bit indexed image).</summary>
         static void GSave()
         {
             string file = ReadInput("Enter file name to save the image to: ", true);
@@ -502,7 +503,8 @@ namespace Autodesk.AutoCAD.Host
                 File.Copy(source, file, true);
             else
                 using (Image image = Image.FromFile(source))
-                    image.Save(file, ImageFormat.Tiff);
+                using (Bitmap copy = new Bitmap(image))
+                    copy.Save(file, ImageFormat.Tiff);
             WriteLine("Saved image " + file + ".");
         }
 

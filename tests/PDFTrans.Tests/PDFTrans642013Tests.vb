@@ -14,7 +14,7 @@ Public Class PDFTrans642013Tests
     End Function
 
     ''' <summary>Black pixels of an image file within the rectangle (all of it when empty).</summary>
-    Private Shared Function Blacks(file As String, Optional area As Rectangle = Nothing) As Integer
+    Friend Shared Function Blacks(file As String, Optional area As Rectangle = Nothing) As Integer
         Using bmp As New Bitmap(file)
             If area.IsEmpty Then area = New Rectangle(Point.Empty, bmp.Size)
             Dim n = 0
@@ -159,12 +159,12 @@ Public Class PDFTrans642013Tests
     End Sub
 
     ''' <summary>
-    ''' The image attached at the host is saved by GSAVE to the temp TIF, then GPDFSILENT writes that
-    ''' TIF as the PDF; FILEDIA is 0 only around GSAVE.
+    ''' The image attached at the host, here a greyscale one, is saved by GSAVE to the temp TIF, then
+    ''' GPDFSILENT writes that TIF as the PDF; FILEDIA is 0 only around GSAVE.
     ''' </summary>
     <Fact>
     Sub GsavepdfSavesTheAttachedImageThenWritesThePdf()
-        Dim photo = Jpg("photo.jpg")
+        Dim photo = TestFiles.GreyPng(Path.Combine(dir, "grey.png"), 400, 300)
         Dim pdf = Path.Combine(dir, "drawing sheet.pdf")
         UI.Expect(UI.ChooseFile(pdf))
         Dim transcript = Host.Type(PlugIn, "GATTACH", photo, "GSAVEPDF")

@@ -36,10 +36,7 @@ Public Class PDFTrans64Tests
         Directory.CreateDirectory(temp)
         Dim jpg = Path.Combine(scans, "plan.jpg")
         File.WriteAllBytes(jpg, TestFiles.Jpeg(400, 300))
-        Using preview As New Bitmap(200, 100)
-            preview.Save(temp & "temp.tif", Imaging.ImageFormat.Tiff)
-        End Using
-        Dim form As frmBinarize = Nothing, browsed As Size, afterLeave As Size
+        Dim form As frmBinarize = Nothing, browsed As Size, afterLeave As Size, blacksAt50 = -1
         UI.Expect(Sub(f)
                       form = CType(f, frmBinarize)
                       GetType(frmBinarize).GetField("aPath", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, temp)
@@ -48,20 +45,26 @@ Public Class PDFTrans64Tests
                   UI.ChooseFile(jpg),
                   Sub(f)
                       browsed = Shown(form.GdViewer1)
+                      form.sldSensitivity.Value = 0
+                      form.SLDtHRESHOLD.Value = 50
                       UI.MouseLeave(form.sldSensitivity)
                       afterLeave = Shown(form.GdViewer1)
+                      blacksAt50 = PDFTrans642013Tests.Blacks(temp & "temp.tif")
                       form.ButtonX2.PerformClick()
                   End Sub)
         Dim transcript = Host.Type(PlugIn, "GBINARIZE")
 
         Assert.Equal(New Size(400, 300), browsed)
-        Assert.Equal(New Size(200, 100), afterLeave)
+        ' The preview is the JPG at the threshold: only the dark disc turns black.
+        Assert.Equal(New Size(400, 300), afterLeave)
+        Assert.InRange(blacksAt50, 1, 400 * 300 \ 5)
+        Assert.Equal("1 bit, compression 4", PDFTransTests.TiffFormatOf(temp & "temp.tif"))
         Assert.Equal("1 bit, compression 4", PDFTransTests.TiffFormatOf(Path.Combine(scans, "plan.tif")))
         Assert.True(form.IsDisposed)
         Host.AssertInOrder(transcript,
                            "Enter new value for FILEDIA <1>: 0",
                            "Enter image file name: """ & temp & "temp.tif""",
-                           "Attached image " & temp & "temp.tif: 200 x 100 pixels.",
+                           "Attached image " & temp & "temp.tif: 400 x 300 pixels.",
                            "Enter new value for FILEDIA <0>: 1")
         Assert.Equal(1, CInt(Host.Variable("FILEDIA")))
     End Sub

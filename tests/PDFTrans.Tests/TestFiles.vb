@@ -25,6 +25,26 @@ Friend Module TestFiles
         End Using
     End Function
 
+    ''' <summary>An 8-bit greyscale image (a left-to-right gradient), which libgdiplus loads as indexed.</summary>
+    Function GreyPng(path As String, width As Integer, height As Integer) As String
+        Using bmp As New Bitmap(width, height, Imaging.PixelFormat.Format8bppIndexed)
+            Dim palette = bmp.Palette
+            For i = 0 To 255
+                palette.Entries(i) = Color.FromArgb(i, i, i)
+            Next
+            bmp.Palette = palette
+            Dim data = bmp.LockBits(New Rectangle(0, 0, width, height), Imaging.ImageLockMode.WriteOnly, bmp.PixelFormat)
+            Dim pixels(data.Stride * height - 1) As Byte
+            For i = 0 To pixels.Length - 1
+                pixels(i) = CByte((i Mod data.Stride) * 255 \ data.Stride)
+            Next
+            Runtime.InteropServices.Marshal.Copy(pixels, 0, data.Scan0, pixels.Length)
+            bmp.UnlockBits(data)
+            bmp.Save(path, Imaging.ImageFormat.Png)
+        End Using
+        Return path
+    End Function
+
     ''' <summary>A letter-size PDF: each page holds text, and page 1 also an embedded JPEG when asked.</summary>
     Function Pdf(path As String, pages As Integer, withImage As Boolean) As String
         Dim builder As New PdfDocumentBuilder()
