@@ -36,15 +36,7 @@ Public Class PDFTrans642013Tests
 
     <Fact>
     Sub GpdfIn64BitProcessSaysPDFTransIsMissingAndCloses()
-        Dim message As String = Nothing
-        UI.Expect(Sub(f)
-                      message = UI.MessageText(f)
-                      UI.Press("OK")(f)
-                  End Sub)
-        Dim transcript = Host.Type(PlugIn, "GPDF")
-        Assert.Equal("PDFTrans was not found in your common files installation folder", message)
-        Assert.DoesNotContain("failed", transcript)
-        Assert.DoesNotContain("FILEDIA", transcript)
+        PDFTrans64Tests.AssertGpdfSaysPDFTransIsMissing(PlugIn)
     End Sub
 
     ''' <summary>The form's temp folder is one of the test's own, so that no other run shares its temp.tif.</summary>

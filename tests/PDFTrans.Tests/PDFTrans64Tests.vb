@@ -14,12 +14,17 @@ Public Class PDFTrans64Tests
 
     <Fact>
     Sub GpdfIn64BitProcessSaysPDFTransIsMissingAndCloses()
+        AssertGpdfSaysPDFTransIsMissing(PlugIn)
+    End Sub
+
+    ''' <summary>GPDF of either plug-in in this 64-bit process: the message, then nothing sent to the host.</summary>
+    Friend Shared Sub AssertGpdfSaysPDFTransIsMissing(plugIn As String)
         Dim message As String = Nothing
         UI.Expect(Sub(f)
                       message = UI.MessageText(f)
                       UI.Press("OK")(f)
                   End Sub)
-        Dim transcript = Host.Type(PlugIn, "GPDF")
+        Dim transcript = Host.Type(plugIn, "GPDF")
         Assert.Equal("PDFTrans was not found in your common files installation folder", message)
         Assert.DoesNotContain("failed", transcript)
         Assert.DoesNotContain("FILEDIA", transcript)
