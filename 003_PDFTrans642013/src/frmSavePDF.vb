@@ -86,5 +86,9 @@ Public Class frmSavePDF
     End Sub
 
     Private Sub ButtonX3_Click(sender As Object, e As EventArgs) Handles ButtonX3.Click
+        OpenFileDialog1.Filter = "1) Select a Source TIF Drawing (*.tif)|*.tif"
+        If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
+            txtBoxPDFFile.Text = OpenFileDialog1.FileName
+        End If
     End Sub
 End Class

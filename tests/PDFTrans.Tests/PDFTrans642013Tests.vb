@@ -121,9 +121,12 @@ Public Class PDFTrans642013Tests
         Assert.Equal(pdf, PDFTrans642013.Module1.PDFOutFile)
     End Sub
 
-    ''' <summary>Cancelling the TIF closes the form; cancelling the PDF name leaves it open, with its password boxes.</summary>
+    ''' <summary>
+    ''' Cancelling the TIF closes the form; cancelling the PDF name leaves it open, with its password
+    ''' boxes. There Browse fills the box (Cancel leaves it), and SavetoPDF writes the PDF beside the TIF.
+    ''' </summary>
     <Fact>
-    Sub Gtif2pdfCancelClosesAndThePasswordBoxFollowsItsCheckBox()
+    Sub Gtif2pdfCancelClosesAndTheOpenFormBrowsesAndSaves()
         Dim windows = 0
         UI.Expect(Sub(f)
                       windows += 1
@@ -136,18 +139,28 @@ Public Class PDFTrans642013Tests
         Using bmp As New Bitmap(40, 30)
             bmp.Save(tif, Imaging.ImageFormat.Tiff)
         End Using
-        Dim boxes As New List(Of String)
+        Dim boxes As New List(Of String), form As frmSavePDF = Nothing
         UI.Expect(UI.ChooseFile(tif), UI.Press("Cancel"),
                   Sub(f)
-                      Dim form = CType(f, frmSavePDF)
+                      form = CType(f, frmSavePDF)
                       For Each check In {True, False}
                           form.chkApplyPassword.Checked = check
                           boxes.Add(form.txtPassword.Enabled & "," & form.txtConfirm.Enabled)
                       Next
-                      f.Close()
+                      f.BeginInvoke(Sub() form.ButtonX3.PerformClick())
+                  End Sub, UI.Press("Cancel"),
+                  Sub(f)
+                      boxes.Add(form.txtBoxPDFFile.Text)
+                      f.BeginInvoke(Sub() form.ButtonX3.PerformClick())
+                  End Sub, UI.ChooseFile(tif),
+                  Sub(f)
+                      boxes.Add(form.txtBoxPDFFile.Text)
+                      form.ButtonX1.PerformClick()
+                      boxes.Add(form.Visible)
                   End Sub)
         Host.Type(PlugIn, "GTIF2PDF")
-        Assert.Equal({"True,True", "False,False"}, boxes)
+        Assert.Equal({"True,True", "False,False", "", tif, "False"}, boxes)
+        Assert.Equal("1 page, 1 image, title plan", PdfOf(Path.Combine(dir, "plan.pdf")))
     End Sub
 
     ''' <summary>

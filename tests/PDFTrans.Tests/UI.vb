@@ -4,7 +4,7 @@
 ''' </summary>
 Friend Module UI
     Private ReadOnly steps As New Queue(Of Action(Of Form))
-    Private lastForm As Form
+    Private lastForm As Form, lastStep As Date
     Private WithEvents pump As Timer
 
     ''' <summary>Queues the steps; call on the thread that then runs the form or dialog.</summary>
@@ -13,6 +13,7 @@ Friend Module UI
             steps.Enqueue(a)
         Next
         lastForm = Nothing
+        lastStep = Date.Now
         If pump Is Nothing Then pump = New Timer With {.Interval = 200}
         pump.Start()
     End Sub
@@ -26,9 +27,27 @@ Friend Module UI
         If steps.Count = 0 Then pump.Stop() : Return
         If Application.OpenForms.Count = 0 Then Return
         Dim top = Application.OpenForms(Application.OpenForms.Count - 1)
+        If top Is lastForm AndAlso top.Visible AndAlso Date.Now > lastStep.AddSeconds(10) Then
+            ' No window came for the next step: closing this one lets the test go on and fail.
+            top.Close()
+        End If
         If top Is lastForm OrElse Not top.Visible Then Return
         lastForm = top
-        steps.Dequeue()(top)
+        ' A tick inside a step (a dialog that closes pumps messages) would act on a window too soon.
+        pump.Stop()
+        Try
+            ' Mono's file dialog makes thumbnails of the folder's images on a thread that waits for
+            ' this one, and closing the dialog before they are done deadlocks; so they get time.
+            Dim settled = Date.Now.AddMilliseconds(If(top.GetType().Name = "DialogForm", 300, 0))
+            Do While Date.Now < settled
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            Loop
+            steps.Dequeue()(top)
+        Finally
+            lastStep = Date.Now
+            pump.Start()
+        End Try
     End Sub
 
     ''' <summary>Types a path into an Open or Save dialog and confirms it.</summary>
