@@ -60,8 +60,8 @@ Partial Public Class frmOpenPDF
     ''' <summary>
     ''' Tries three engines in a fixed order and stops at the first that reports success: the native
     ''' extractor, then GdPicture extraction of page 1, then GdPicture rendering of every page. Each
-    ''' engine writes beside the source PDF and counts as successful only when its output file
-    ''' exists afterwards.
+    ''' engine writes to the destination's folder and name (beside the source PDF when it is empty)
+    ''' and counts as successful only when its output file exists afterwards.
     ''' </summary>
     Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConvert.Click
         Try
@@ -111,13 +111,15 @@ Partial Public Class frmOpenPDF
 
         Try
             If Me.chkIsColor.Checked = True Then 'color, so no convert
-                ' Output goes beside the source with the same base name: C:\Docs\report.pdf gives
-                ' C:\Docs\report.jpg in colour mode or C:\Docs\report.tif otherwise. The path
-                ' comes from txtBoxPDFFile rather than inPDF; callers pass that same text.
+                ' Without a destination, output goes beside the source with the same base name:
+                ' C:\Docs\report.pdf gives C:\Docs\report.jpg in colour mode or C:\Docs\report.tif
+                ' otherwise. The path comes from txtBoxPDFFile rather than inPDF; callers pass that
+                ' same text.
                 outFile = IO.Path.GetDirectoryName(PDFFile) & "\" & Path.GetFileNameWithoutExtension(PDFFile) & ".jpg"
             Else
                 outFile = IO.Path.GetDirectoryName(PDFFile) & "\" & Path.GetFileNameWithoutExtension(PDFFile) & ".tif"
             End If
+            If Me.txtDestFile.Text <> "" Then outFile = Path.ChangeExtension(Me.txtDestFile.Text, Path.GetExtension(outFile))
             myCount = 0 ' 0 based page index
             SaveID = 0
 
@@ -139,6 +141,7 @@ Partial Public Class frmOpenPDF
                         ' A zero image ID means the render failed. Exit Function returns False,
                         ' and blnTIFSaved stays False from the reset above.
                         If MyID = 0 Then
+                            myPDF.CloseDocument()
                             myGP.ClearGdPicture()
                             Exit Function
                         Else
@@ -156,11 +159,9 @@ Partial Public Class frmOpenPDF
                                 myGP.SetContrast(MyID, 255)
                                 ' CCITT Group 4 encodes only 1-bit images, so the page is pushed
                                 ' to full contrast and thresholded to black and white before the
-                                ' TIFF save below.
+                                ' multi-page TIFF save below, which keeps the page until it is added.
                                 myGP.ConvertTo1BppAT(MyID, 255)
-                                MyStatus = myGP.TiffSaveAsMultiPageFile(MyID, outFile, GdPicture.TiffCompression.TiffCompressionCCITT4)
-                                myGP.TiffCloseMultiPageFile(MyID)
-                                myGP.ReleaseGdPictureImage(MyID)
+                                mCompression = GdPicture.TiffCompression.TiffCompressionCCITT4
                             End If
 
                             If i = 1 Then
@@ -176,6 +177,8 @@ Partial Public Class frmOpenPDF
 
 
                 Next i
+                myPDF.CloseDocument()
+                myGP.TiffCloseMultiPageFile(SaveID)
                 myGP.ClearGdPicture()
             Else
                 myGP.ClearGdPicture()
@@ -243,6 +246,7 @@ Partial Public Class frmOpenPDF
             Else
                 outFile = IO.Path.GetDirectoryName(PDFFile) & "\" & Path.GetFileNameWithoutExtension(PDFFile) & ".tif"
             End If
+            If Me.txtDestFile.Text <> "" Then outFile = Path.ChangeExtension(Me.txtDestFile.Text, Path.GetExtension(outFile))
 
             ' This is the second result name, checked when outFile is absent: C:\Docs\report.pdf
             ' gives C:\Docs\report_0001.jpg.
@@ -251,6 +255,7 @@ Partial Public Class frmOpenPDF
             SaveID = 0
 
             blnTIFSaved = False
+            blnJPGSaved = False
 
             ' The license and options are sent on every call, before the extraction they affect.
             PDFExtractToTIFF_SetLicenseKey("VERYPDF-LICENSE-KEY")
@@ -363,6 +368,7 @@ Partial Public Class frmOpenPDF
             Else
                 outFile = IO.Path.GetDirectoryName(PDFFile) & "\" & Path.GetFileNameWithoutExtension(PDFFile) & ".tif"
             End If
+            If Me.txtDestFile.Text <> "" Then outFile = Path.ChangeExtension(Me.txtDestFile.Text, Path.GetExtension(outFile))
             myCount = 0 ' 0 based page index
             SaveID = 0
 
@@ -374,6 +380,7 @@ Partial Public Class frmOpenPDF
             If myPDF.LoadFromFile(inPDF, False) = GdPicture.GdPictureStatus.OK Then
                 myPDF.SelectPage(1)
                 MyID = myPDF.ExtractPageImage(1)
+                myPDF.CloseDocument()
 
 
                 If MyID = 0 Then
@@ -557,9 +564,12 @@ Partial Public Class frmOpenPDF
                 ' lowering the path makes the match case-insensitive.
                 If InStr(myString, Path.DirectorySeparatorChar & "bridavik-") > 0 Then 'it's a temp file, so delete
 
-                    ' A file that cannot be deleted, such as one still open, throws out of this
-                    ' handler and leaves the remaining files in place.
-                    System.IO.File.Delete(foundfile)
+                    ' A file that cannot be deleted, such as one still open, is left in place
+                    ' and the purge goes on with the rest.
+                    Try
+                        System.IO.File.Delete(foundfile)
+                    Catch ex As IOException
+                    End Try
 
                 End If
             Next

@@ -32,6 +32,13 @@ Namespace GdPicture
             Return Store.Done(GdPictureStatus.OK)
         End Function
 
+        ''' <summary>Closes the PDF that LoadFromFile opened.</summary>
+        Public Function CloseDocument() As GdPictureStatus
+            If mDoc IsNot Nothing Then mDoc.Dispose()
+            mDoc = Nothing
+            Return Store.Done(GdPictureStatus.OK)
+        End Function
+
         Public Function GetPageCount() As Integer
             If mDoc Is Nothing Then Return 0
             Return mDoc.NumberOfPages

@@ -98,10 +98,13 @@ Public Class PDFTransTests
     End Sub
 
     <Fact>
-    Sub ConvertRendersAVectorPdfToABlackAndWhiteTif()
-        Dim f = Convert(TestFiles.Pdf(Path.Combine(dir, "plan.pdf"), 1, False))
+    Sub ConvertRendersEveryPageOfAVectorPdfToABlackAndWhiteTif()
+        Dim f = Convert(TestFiles.Pdf(Path.Combine(dir, "plan.pdf"), 2, False))
         Dim tif = Path.Combine(dir, "plan.tif")
         Assert.Equal("1 bit, compression 4", TiffFormatOf(tif)) ' CCITT Group 4
+        Using t = BitMiracle.LibTiff.Classic.Tiff.Open(tif, "r")
+            Assert.Equal(2, t.NumberOfDirectories())
+        End Using
         Assert.Equal("Dimensions: 8 by 11 inches", f.lblType.Text)
         Assert.True(f.GdViewer1.Visible)
         f.Close()
@@ -128,6 +131,28 @@ Public Class PDFTransTests
         f.Close()
     End Sub
 
+    ''' <summary>A JPG left beside one PDF by an earlier export does not count for the next PDF.</summary>
+    <Fact>
+    Sub AnEarlierJpgResultDoesNotStandForTheNextConversion()
+        Dim first = TestFiles.Pdf(Path.Combine(dir, "old.pdf"), 1, False)
+        File.WriteAllBytes(Path.Combine(dir, "old_0001.jpg"), TestFiles.Jpeg(40, 30))
+        Dim f = Convert(first)
+        Assert.Equal(dir & "\old_0001.jpg", f.txtDestFile.Text)
+
+        Dim warning As String = Nothing
+        UI.Expect(UI.ChooseFile(TestFiles.Pdf(Path.Combine(dir, "plan.pdf"), 1, False)),
+                  Sub(m)
+                      warning = UI.MessageText(m)
+                      UI.Press("OK")(m)
+                  End Sub)
+        f.btnSource.PerformClick()
+        f.btnConvert.PerformClick()
+        UI.Reset()
+        Assert.Null(warning)
+        Assert.Equal("1 bit, compression 4", TiffFormatOf(Path.Combine(dir, "plan.tif")))
+        f.Close()
+    End Sub
+
     <Fact>
     Sub ConvertOfAFileThatIsNoPdfWritesNothing()
         Dim notPdf = Path.Combine(dir, "notes.pdf")
@@ -150,6 +175,10 @@ Public Class PDFTransTests
 
         f.cmbResolution2.SelectedIndex = f.cmbResolution2.Items.IndexOf("300")
         Assert.Equal(outDir & "\plan-300.tif", f.txtDestFile.Text)
+
+        f.btnConvert.PerformClick()
+        Assert.Equal("1 bit, compression 4", TiffFormatOf(Path.Combine(outDir, "plan-300.tif")))
+        Assert.False(File.Exists(Path.Combine(dir, "plan.tif")))
         f.Close()
     End Sub
 
