@@ -41,7 +41,7 @@ Public Class PDFTrans642013Tests
 
     ''' <summary>The form's temp folder is one of the test's own, so that no other run shares its temp.tif.</summary>
     <Fact>
-    Sub GbinarizeDithersTheJpgAndAttachesThePreviewOfTheThreshold()
+    Sub GbinarizePreviewsTheThresholdAndAttachesTheDitheredTif()
         Dim photo = Jpg("photo.jpg"), temp = Path.Combine(dir, "temp") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(temp)
         Dim form As frmBinarize = Nothing, blacksAt0 = -1, blacksAt50 = -1, blacksSensitive = -1, previewFormat As String = Nothing
@@ -82,10 +82,15 @@ Public Class PDFTrans642013Tests
         Assert.True(form.IsDisposed)
         Host.AssertInOrder(transcript,
                            "Enter new value for FILEDIA <1>: 0",
-                           "Enter image file name: """ & temp & "temp.tif""",
-                           "Attached image " & temp & "temp.tif: 400 x 300 pixels.",
+                           "Enter image file name: """ & tif & """",
+                           "Attached image " & tif & ": 400 x 300 pixels.",
                            "Enter new value for FILEDIA <0>: 1")
         Assert.Equal(1, CInt(Host.Variable("FILEDIA")))
+    End Sub
+
+    <Fact>
+    Sub GbinarizeOfAFileThatIsNoImageSaysSoAndAttachesNothing()
+        PDFTrans64Tests.AssertGbinarizeOfNoImageAttachesNothing(PlugIn, dir)
     End Sub
 
     ''' <summary>The licence form only shows what is stored: "nonreg" by default, else the stored serial.</summary>

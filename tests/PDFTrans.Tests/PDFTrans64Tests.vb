@@ -32,10 +32,10 @@ Public Class PDFTrans64Tests
 
     ''' <summary>
     ''' The JPG and the form's temp folder both lie in folders whose paths hold a space (a Windows
-    ''' temp folder under "Documents and Settings"): the quoted temp path reaches GATTACH whole.
+    ''' temp folder under "Documents and Settings"): the quoted path of the TIF reaches GATTACH whole.
     ''' </summary>
     <Fact>
-    Sub GbinarizeWritesTheTifBesideTheJpgAndAttachesTheTempTif()
+    Sub GbinarizeWritesTheTifBesideTheJpgAndAttachesIt()
         Dim scans = Path.Combine(dir, "my scans"), temp = Path.Combine(dir, "my temp") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(scans)
         Directory.CreateDirectory(temp)
@@ -66,11 +66,36 @@ Public Class PDFTrans64Tests
         Assert.Equal("1 bit, compression 4", PDFTransTests.TiffFormatOf(temp & "temp.tif"))
         Assert.Equal("1 bit, compression 4", PDFTransTests.TiffFormatOf(Path.Combine(scans, "plan.tif")))
         Assert.True(form.IsDisposed)
+        Dim tif = Path.Combine(scans, "plan.tif")
         Host.AssertInOrder(transcript,
                            "Enter new value for FILEDIA <1>: 0",
-                           "Enter image file name: """ & temp & "temp.tif""",
-                           "Attached image " & temp & "temp.tif: 400 x 300 pixels.",
+                           "Enter image file name: """ & tif & """",
+                           "Attached image " & tif & ": 400 x 300 pixels.",
                            "Enter new value for FILEDIA <0>: 1")
         Assert.Equal(1, CInt(Host.Variable("FILEDIA")))
+    End Sub
+
+    <Fact>
+    Sub GbinarizeOfAFileThatIsNoImageSaysSoAndAttachesNothing()
+        AssertGbinarizeOfNoImageAttachesNothing(PlugIn, dir)
+    End Sub
+
+    ''' <summary>Binarize of a JPG that cannot be read, in either plug-in: the error, then nothing sent to the host.</summary>
+    Friend Shared Sub AssertGbinarizeOfNoImageAttachesNothing(plugIn As String, dir As String)
+        Dim notes = Path.Combine(dir, "notes.jpg")
+        File.WriteAllText(notes, "not an image")
+        Dim message As String = Nothing
+        UI.Expect(Sub(f)
+                      f.Controls.Find("txtBoxPDFFile", True)(0).Text = notes
+                      f.BeginInvoke(Sub() CType(f.Controls.Find("ButtonX2", True)(0), Button).PerformClick())
+                  End Sub,
+                  Sub(f)
+                      message = UI.MessageText(f)
+                      UI.Press("OK")(f)
+                  End Sub)
+        Dim transcript = Host.Type(plugIn, "GBINARIZE")
+        Assert.Equal("Error: GenericError", message)
+        Assert.DoesNotContain("FILEDIA", transcript)
+        Assert.False(File.Exists(Path.Combine(dir, "notes.tif")))
     End Sub
 End Class
