@@ -156,7 +156,8 @@ Public Class frmOpenPDF
 
     ''' <summary>
     ''' Reconverts by embedded-image extraction only, and closes only on success, so a failed
-    ''' attempt leaves the form open. In preview mode it closes without converting.
+    ''' attempt leaves the form open with the image an earlier conversion made. In preview mode it
+    ''' closes without converting.
     ''' </summary>
     Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
         Try
@@ -165,9 +166,14 @@ Public Class frmOpenPDF
             TEMPPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
             If blnPreview = False Then
                 Cursor = Cursors.WaitCursor
+                Dim lastTIF As String = TIFOutFile, lastSaved As Boolean = blnTIFSaved
                 If GDPicExtractTIF(inPDF, False) Then
                     Cursor = Cursors.Default
                     Me.Close()
+                Else
+                    TIFOutFile = lastTIF
+                    blnTIFSaved = lastSaved
+                    Cursor = Cursors.Default
                 End If
 
             Else
@@ -187,7 +193,8 @@ Public Class frmOpenPDF
     End Sub
 
     ''' <summary>
-    ''' Shows the chosen PDF itself in the viewer without converting it.
+    ''' Shows the chosen PDF itself in the viewer without converting it, so the image of an earlier
+    ''' conversion is no longer the one to attach.
     ''' </summary>
     Private Sub ButtonX3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonX3.Click
 
@@ -202,6 +209,7 @@ Public Class frmOpenPDF
             viewerID = GdViewer1.DisplayFromFile(txtBoxPDFFile.Text)
             GdViewer1.ZoomMode = 3
             PDFInputFile = OpenFileDialog1.FileName
+            blnTIFSaved = False
 
         End If
 
@@ -279,6 +287,7 @@ Public Class frmOpenPDF
                         status = imaging.GetStat()
 
                         If image = 0 Then
+                            pdf.CloseDocument()
                             imaging.ClearGdPicture()
                             GoTo TryHighDensity
 
@@ -296,10 +305,9 @@ Public Class frmOpenPDF
                                 imaging.SetContrast(image, 255)
                                 imaging.ConvertTo1BppAT(image, 255)
                                 ' CCITT Group 4 compression holds only 1-bit images, so the 1 bpp
-                                ' conversion must come before this save.
-                                status = imaging.TiffSaveAsMultiPageFile(image, sOutFile, TiffCompression.TiffCompressionCCITT4)
-                                imaging.TiffCloseMultiPageFile(image)
-                                imaging.ReleaseGdPictureImage(image)
+                                ' conversion must come before the multi-page save below, which
+                                ' keeps the page until it is added.
+                                TiffComp = TiffCompression.TiffCompressionCCITT4
                             End If
                         End If
 
@@ -315,6 +323,8 @@ Public Class frmOpenPDF
                     End If
                 Next page
 
+                pdf.CloseDocument()
+                imaging.TiffCloseMultiPageFile(iOutPage)
                 imaging.ClearGdPicture()
 
             Else
@@ -401,6 +411,7 @@ TryHighDensity:
 
                 pdf.SelectPage(1)
                 Dim image As Integer = pdf.ExtractPageImage(1)
+                pdf.CloseDocument()
                 If image = 0 Then
                     imaging.ClearGdPicture()
                     Exit Function
@@ -532,7 +543,7 @@ TryHighDensity:
     ''' Deletes files only in the top level of the temp folder. The lowercase full path must contain
     ''' a backslash followed by the converters' prefix; the backslash ties the match to the start of
     ''' the file name. Images already attached to drawings point at these files. A locked file
-    ''' throws and stops the purge partway.
+    ''' is left in place and the purge goes on.
     ''' </summary>
     Private Sub OptionsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsToolStripMenuItem.Click
         Dim Result As String = System.IO.Path.GetTempPath()
@@ -541,7 +552,10 @@ TryHighDensity:
         If answer = MsgBoxResult.Yes Then
             For Each F In My.Computer.FileSystem.GetFiles(Result)
                 If InStr(LCase(F), "\bridavik-") > 0 Then
-                    IO.File.Delete(F)
+                    Try
+                        IO.File.Delete(F)
+                    Catch ex As IOException
+                    End Try
                 End If
             Next
         End If

@@ -177,7 +177,7 @@ Public Class frmOpenPDF
 
     ''' <summary>
     ''' Only the embedded-image extraction is tried here. The form closes only on success, so a
-    ''' failure leaves it open.
+    ''' failure leaves it open with the image an earlier conversion made.
     ''' </summary>
     Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
         Dim PDFFolder As String
@@ -187,10 +187,15 @@ Public Class frmOpenPDF
             PDFFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
             If blnPreview = False Then
                 Me.Cursor = Cursors.WaitCursor
+                Dim lastTIF As String = TIFOutFile, lastSaved As Boolean = blnTIFSaved
 
                 If GDPicExtractTIF(FileToOpen, False) Then
                     Me.Cursor = Cursors.Default
                     Me.Close()
+                Else
+                    TIFOutFile = lastTIF
+                    blnTIFSaved = lastSaved
+                    Me.Cursor = Cursors.Default
 
                 End If
             Else
@@ -206,8 +211,8 @@ Public Class frmOpenPDF
     End Sub
 
     ''' <summary>
-    ''' This loads the chosen PDF straight into the viewer without converting it. It also records
-    ''' the path in PDFInputFile.
+    ''' This loads the chosen PDF straight into the viewer without converting it, so the image of an
+    ''' earlier conversion is no longer the one to attach. It also records the path in PDFInputFile.
     ''' </summary>
     Private Sub ButtonX3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonX3.Click
         Dim reslt As DialogResult
@@ -222,6 +227,7 @@ Public Class frmOpenPDF
             viewerID = GdViewer1.DisplayFromFile(txtBoxPDFFile.Text)
             GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
             PDFInputFile = OpenFileDialog1.FileName
+            blnTIFSaved = False
         End If
 
     End Sub
@@ -314,6 +320,7 @@ Public Class frmOpenPDF
                         ' False, and blnTIFSaved stays False from above.
                         If PageID = 0 Then
 
+                            myPDF.CloseDocument()
                             myImage.ClearGdPicture()
                             Exit Function
 
@@ -337,9 +344,8 @@ Public Class frmOpenPDF
                             ' Contrast is raised before the 1-bit conversion so that faint lines
                             ' survive the threshold.
                             myImage.ConvertTo1BppAT(PageID, 255)
-                            errStatus = myImage.TiffSaveAsMultiPageFile(PageID, ReturnTIFFile, TiffCompression.TiffCompressionCCITT4)
-                            myImage.TiffCloseMultiPageFile(PageID)
-                            myImage.ReleaseGdPictureImage(PageID)
+                            ' The multi-page save below keeps the page until it is added.
+                            FirstCompression = TiffCompression.TiffCompressionCCITT4
 
                         End If
                         If I1 = 1 Then 'Initial page
@@ -354,6 +360,8 @@ Public Class frmOpenPDF
                     End If
                 Next
 
+                myPDF.CloseDocument()
+                myImage.TiffCloseMultiPageFile(OutImage)
                 myImage.ClearGdPicture()
 
             Else
@@ -456,6 +464,7 @@ Public Class frmOpenPDF
 
                 myPDF.SelectPage(1)
                 PageID = myPDF.ExtractPageImage(1)
+                myPDF.CloseDocument()
                 If PageID = 0 Then 'No extraction of TIF 
 
                     myImage.ClearGdPicture()
@@ -589,7 +598,7 @@ Public Class frmOpenPDF
     ''' Deletes every file directly in the user's temp folder whose lower-cased path contains a
     ''' backslash followed by the converters' file prefix. The match ignores case, and subfolders
     ''' are not searched. This includes the image just converted, so a later attach may find no
-    ''' file.
+    ''' file. A locked file is left in place and the purge goes on.
     ''' </summary>
     Private Sub OptionsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsToolStripMenuItem.Click
 
@@ -601,7 +610,10 @@ Public Class frmOpenPDF
 
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(tempFolderName)
                 If InStr(LCase(foundFile), "\bridavik-") > 0 Then
-                    File.Delete(foundFile)
+                    Try
+                        File.Delete(foundFile)
+                    Catch ex As IOException
+                    End Try
 
                 End If
             Next

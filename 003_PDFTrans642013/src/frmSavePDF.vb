@@ -51,12 +51,21 @@ Public Class frmSavePDF
             Dim i As Integer
             '  Load the GdPicture Image
             Dim ImgId As String = GdImaging.CreateGdPictureImageFromFile(inFile)
-            i = GdImaging.SaveAsPDF(CInt(ImgId), outFile, False, livePDFFile, "Raster PDF Importer", "Example Software Ltd.", "", "Example Software Ltd.")
+            If Me.chkApplyPassword.Checked Then
+                i = GdImaging.SaveAsPDF(CInt(ImgId), outFile, livePDFFile, "Example Software Ltd.", "", "", "Raster PDF Importer",
+                                        PdfEncryption.PdfEncryption128BitAES, PdfRight.PdfRightAll, Me.txtPassword.Text, Me.txtPassword.Text)
+            Else
+                i = GdImaging.SaveAsPDF(CInt(ImgId), outFile, False, livePDFFile, "Raster PDF Importer", "Example Software Ltd.", "", "Example Software Ltd.")
+            End If
 
 
             GdImaging.ClearGdPicture()
-            ' Maximum is 5, so this fills the bar, and only after SaveAsPDF returns.
-            Me.ProgressBarX1.Value = 5
+            If i <> GdPictureStatus.OK Then
+                MsgBox("Error converting to PDF " & CType(i, GdPictureStatus).ToString)
+            Else
+                ' Maximum is 5, so this fills the bar, and only after SaveAsPDF succeeds.
+                Me.ProgressBarX1.Value = 5
+            End If
 
 
         Catch ex As Exception
@@ -68,8 +77,8 @@ Public Class frmSavePDF
         Dim pdfFileName As String
         Dim nameLive As String = IO.Path.GetFileNameWithoutExtension(Me.txtBoxPDFFile.Text)
         ' Replaces the last three characters with "pdf", so "plan.tif" gives "plan.pdf". Text
-        ' shorter than three characters throws.
-        pdfFileName = Microsoft.VisualBasic.Left(Me.txtBoxPDFFile.Text, Me.txtBoxPDFFile.Text.Length - 3) & "pdf"
+        ' shorter than three characters is replaced whole.
+        pdfFileName = Microsoft.VisualBasic.Left(Me.txtBoxPDFFile.Text, Math.Max(Me.txtBoxPDFFile.Text.Length - 3, 0)) & "pdf"
 
         tifToPDF(Me.txtBoxPDFFile.Text, pdfFileName)
         Me.Close()

@@ -23,14 +23,22 @@ Public Class frmSavePDFSilent
             Dim imageId As String
 
             imageId = gdPictureObject.CreateGdPictureImageFromFile(inFile)
-            res = gdPictureObject.SaveAsPDF(imageId, outFile, False,
-                                            title,
-                                            "Contoso Imaging Tool",
-                                            "Contoso Ltd.",
-                                            "",
-                                            "Contoso Ltd.")
+            If chkApplyPassword.Checked Then
+                res = gdPictureObject.SaveAsPDF(imageId, outFile, title, "Contoso Ltd.", "", "", "Contoso Imaging Tool",
+                                                PdfEncryption.PdfEncryption128BitAES, PdfRight.PdfRightAll, txtPassword.Text, txtPassword.Text)
+            Else
+                res = gdPictureObject.SaveAsPDF(imageId, outFile, False,
+                                                title,
+                                                "Contoso Imaging Tool",
+                                                "Contoso Ltd.",
+                                                "",
+                                                "Contoso Ltd.")
+            End If
 
             gdPictureObject.ClearGdPicture()
+            ' An image that cannot be read or a PDF that cannot be written gives a status, not an
+            ' exception.
+            If res <> GdPictureStatus.OK Then MsgBox("Error converting to PDF " & CType(res, GdPictureStatus).ToString)
 
         Catch exception As Exception
             ' Any failure only shows a message; callers still close the form afterwards.
@@ -45,8 +53,8 @@ Public Class frmSavePDFSilent
         fn = IO.Path.GetFileNameWithoutExtension(txtBoxPDFFile.Text)
 
         ' Replaces the last three characters with "pdf", so a three-letter extension is assumed,
-        ' e.g. "C:\dwg\plan.tif" becomes "C:\dwg\plan.pdf".
-        outFile = Microsoft.VisualBasic.Left(txtBoxPDFFile.Text, txtBoxPDFFile.Text.Length - 3) & "pdf"
+        ' e.g. "C:\dwg\plan.tif" becomes "C:\dwg\plan.pdf". Shorter text is replaced whole.
+        outFile = Microsoft.VisualBasic.Left(txtBoxPDFFile.Text, Math.Max(txtBoxPDFFile.Text.Length - 3, 0)) & "pdf"
 
         tifToPDF(txtBoxPDFFile.Text, outFile)
 

@@ -13,6 +13,15 @@ Namespace GdPicture
         TiffCompressionCCITT4 = 4
     End Enum
 
+    Public Enum PdfEncryption
+        PdfEncryption128BitAES = 3
+    End Enum
+
+    <Flags()>
+    Public Enum PdfRight
+        PdfRightAll = 3900
+    End Enum
+
     Public Enum BitonalReduction
         Thresholding = 0
         FloydSteinbergDithering = 1

@@ -1,6 +1,6 @@
 ' Stand-in for the GdPicture imaging SDK: GdPictureImaging, the image toolkit. Images are held by integer
 ' id (0 means failure) in the table shared with GdPicturePDF and GdViewer; every call records its status
-' for GetStat. TIFF files are written with LibTiff.NET, PDFs with PdfPig.
+' for GetStat. TIFF files are written with LibTiff.NET, PDFs with PdfPig (and encrypted with qpdf).
 Imports System.Drawing.Imaging
 Imports BitMiracle.LibTiff.Classic
 Imports UglyToad.PdfPig.Core
@@ -287,6 +287,19 @@ Namespace GdPicture
             End Using
             File.WriteAllBytes(FilePath, builder.Build())
             Return Store.Done(GdPictureStatus.OK)
+        End Function
+
+        ''' <summary>
+        ''' Writes the one-page PDF as above, then has qpdf encrypt it (128-bit AES) with the passwords; the
+        ''' callers pass that encryption and all rights.
+        ''' </summary>
+        Public Function SaveAsPDF(ByVal ImageID As Integer, ByVal FilePath As String, ByVal Title As String, ByVal Author As String, ByVal Subject As String, ByVal Keywords As String, ByVal Creator As String, ByVal Encryption As PdfEncryption, ByVal Rights As PdfRight, ByVal UserPassword As String, ByVal OwnerPassword As String) As GdPictureStatus
+            Dim plain As String = FilePath & ".plain"
+            If SaveAsPDF(ImageID, plain, False, Title, Creator, Author, Subject, "") <> GdPictureStatus.OK Then Return Store.Status
+            If File.Exists(FilePath) Then File.Delete(FilePath)
+            Store.Run("qpdf", "--encrypt """ & UserPassword & """ """ & OwnerPassword & """ 128 --use-aes=y -- """ & plain & """ """ & FilePath & """")
+            File.Delete(plain)
+            Return Store.Done(If(File.Exists(FilePath), GdPictureStatus.OK, GdPictureStatus.GenericError))
         End Function
 
     End Class

@@ -27,9 +27,9 @@ Public Class PDFTrans642013Tests
         End Using
     End Function
 
-    ''' <summary>Pages, images on page 1 and title of a PDF.</summary>
-    Private Shared Function PdfOf(file As String) As String
-        Using doc = PdfDocument.Open(file)
+    ''' <summary>Pages, images on page 1 and title of a PDF (opened with the password, if any).</summary>
+    Private Shared Function PdfOf(file As String, Optional password As String = Nothing) As String
+        Using doc = PdfDocument.Open(file, New ParsingOptions With {.Password = password})
             Return doc.NumberOfPages & " page, " & doc.GetPage(1).GetImages().Count() & " image, title " & doc.Information.Title
         End Using
     End Function
@@ -128,7 +128,8 @@ Public Class PDFTrans642013Tests
 
     ''' <summary>
     ''' Cancelling the TIF closes the form; cancelling the PDF name leaves it open, with its password
-    ''' boxes. There Browse fills the box (Cancel leaves it), and SavetoPDF writes the PDF beside the TIF.
+    ''' boxes. There Browse fills the box (Cancel leaves it), and SavetoPDF writes the PDF beside the TIF,
+    ''' with the password given.
     ''' </summary>
     <Fact>
     Sub Gtif2pdfCancelClosesAndTheOpenFormBrowsesAndSaves()
@@ -152,6 +153,8 @@ Public Class PDFTrans642013Tests
                           form.chkApplyPassword.Checked = check
                           boxes.Add(form.txtPassword.Enabled & "," & form.txtConfirm.Enabled)
                       Next
+                      form.chkApplyPassword.Checked = True
+                      form.txtPassword.Text = "secret"
                       f.BeginInvoke(Sub() form.ButtonX3.PerformClick())
                   End Sub, UI.Press("Cancel"),
                   Sub(f)
@@ -165,7 +168,32 @@ Public Class PDFTrans642013Tests
                   End Sub)
         Host.Type(PlugIn, "GTIF2PDF")
         Assert.Equal({"True,True", "False,False", "", tif, "False"}, boxes)
-        Assert.Equal("1 page, 1 image, title plan", PdfOf(Path.Combine(dir, "plan.pdf")))
+        Assert.ThrowsAny(Of Exception)(Function() PdfOf(Path.Combine(dir, "plan.pdf")))
+        Assert.Equal("1 page, 1 image, title plan", PdfOf(Path.Combine(dir, "plan.pdf"), "secret"))
+    End Sub
+
+    ''' <summary>
+    ''' A TIF that is no image, and SavetoPDF with an empty box: each says that it could not convert,
+    ''' writes no PDF and closes.
+    ''' </summary>
+    <Fact>
+    Sub Gtif2pdfThatCannotConvertSaysSoAndWritesNoPdf()
+        Dim notImage = Path.Combine(dir, "notes.tif"), pdf = Path.Combine(dir, "notes.pdf")
+        File.WriteAllText(notImage, "not an image")
+        Dim messages As New List(Of String)
+        Dim readMessage = Sub(f As Form)
+                              messages.Add(UI.MessageText(f))
+                              UI.Press("OK")(f)
+                          End Sub
+        UI.Expect(UI.ChooseFile(notImage), UI.ChooseFile(pdf), readMessage)
+        Host.Type(PlugIn, "GTIF2PDF")
+        Assert.False(File.Exists(pdf))
+
+        UI.Expect(UI.ChooseFile(notImage), UI.Press("Cancel"),
+                  Sub(f) f.BeginInvoke(Sub() CType(f, frmSavePDF).ButtonX1.PerformClick()),
+                  readMessage)
+        Host.Type(PlugIn, "GTIF2PDF")
+        Assert.Equal({"Error converting to PDF GenericError", "Error converting to PDF GenericError"}, messages)
     End Sub
 
     ''' <summary>
@@ -200,11 +228,10 @@ Public Class PDFTrans642013Tests
     End Sub
 
     ''' <summary>
-    ''' GPDFSILENT typed alone, with no TIF to convert: nothing is written and the form closes. The
-    ''' message of its Catch shows only for an exception, and a missing image raises none.
+    ''' GPDFSILENT typed alone, with no TIF to convert: it says so, nothing is written and the form closes.
     ''' </summary>
     <Fact>
-    Sub GpdfsilentWithAMissingTifWritesNothingAndCloses()
+    Sub GpdfsilentWithAMissingTifSaysSoWritesNothingAndCloses()
         PDFTrans642013.Module1.TIFOutFile = Path.Combine(dir, "missing.tif")
         PDFTrans642013.Module1.PDFOutFile = Path.Combine(dir, "missing.pdf")
         Dim message As String = Nothing
@@ -213,7 +240,7 @@ Public Class PDFTrans642013Tests
                       UI.Press("OK")(f)
                   End Sub)
         Dim transcript = Host.Type(PlugIn, "GPDFSILENT")
-        Assert.Null(message)
+        Assert.Equal("Error converting to PDF GenericError", message)
         Assert.DoesNotContain("failed", transcript)
         Assert.False(File.Exists(PDFTrans642013.Module1.PDFOutFile))
     End Sub
