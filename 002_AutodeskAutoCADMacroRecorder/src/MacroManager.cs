@@ -489,8 +489,38 @@ namespace Autodesk.AutoCAD.MacroRecorder
                     case "Autodesk.AutoCAD.Windows.ToolPalette.TPOperationFlag":
                         typeToDeserialize = typeof(Autodesk.AutoCAD.Windows.ToolPalette.TPOperationFlag);
                         break;
+                    default:
+                        typeToDeserialize = Type.GetType(typeName + ", " + assemblyName);
+                        break;
                 }
+                // Only the types a macro holds are bound; any other type in a file is refused.
+                if (typeToDeserialize == null || !IsMacroType(typeToDeserialize))
+                    throw new SerializationException("A macro file cannot hold the type " + typeName + ".");
                 return typeToDeserialize;
+            }
+
+            // The framework types of the recorder's fields: Guid, Version, and the collections with
+            // the comparer and pairs a Dictionary writes.
+            private static readonly Type[] m_frameworkTypes = { typeof(object), typeof(string), typeof(Guid), typeof(Version),
+                typeof(List<>), typeof(Dictionary<,>), typeof(KeyValuePair<,>), EqualityComparer<string>.Default.GetType().GetGenericTypeDefinition() };
+
+            /// <summary>
+            /// The recorder's own types, enums, primitives and the framework types above, and the
+            /// arrays and generic types made only of them.
+            /// </summary>
+            private static bool IsMacroType(Type type)
+            {
+                if (type.IsArray)
+                    return IsMacroType(type.GetElementType());
+                if (type.IsGenericType)
+                {
+                    foreach (Type argument in type.GetGenericArguments())
+                        if (!IsMacroType(argument))
+                            return false;
+                    type = type.GetGenericTypeDefinition();
+                }
+                return type.Assembly == typeof(MacroManager).Assembly || type.IsEnum || type.IsPrimitive
+                    || Array.IndexOf(m_frameworkTypes, type) >= 0;
             }
         }
 

@@ -1,5 +1,8 @@
 using System.IO;
 using System.Linq;
+using System.Runtime.Serialization;
+using System.Runtime.Serialization.Formatters.Binary;
+using System.Text;
 using Autodesk.AutoCAD.Colors;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.EditorInput;
@@ -125,6 +128,16 @@ namespace AcMr.Tests
             Assert.Equal("CIRCLE", circle.CommandNameGlobal);
             Assert.Equal(new Point3d(6000, 0, 0), Point(circle.Children[0]));
             Assert.Equal(2, Count<Circle>(c => c.Center == new Point3d(6000, 0, 0) && c.Radius == 1));
+        }
+
+        [Fact]
+        public void Load_RefusesAFileThatHoldsATypeNoMacroHolds()
+        {
+            var stream = new MemoryStream();
+            new BinaryFormatter().Serialize(stream, new StringBuilder("T6"));
+            stream.Position = 0;
+
+            Assert.Throws<SerializationException>(() => BaseNode.Load(stream));
         }
 
         [Fact]
