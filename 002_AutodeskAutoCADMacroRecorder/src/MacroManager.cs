@@ -159,11 +159,17 @@ namespace Autodesk.AutoCAD.MacroRecorder
                         {
                             proxy.StartPlayback();
 
-                            OpmInitialize(macroRaw);
+                            InvokeStatus ret;
+                            try
+                            {
+                                OpmInitialize(macroRaw);
 
-                            InvokeStatus ret = macroClone.Invoke();
-
-                            proxy.StopPlayback();
+                                ret = macroClone.Invoke();
+                            }
+                            finally
+                            {
+                                proxy.StopPlayback();
+                            }
 
                             if (ret != InvokeStatus.OK)
                             {

@@ -197,5 +197,23 @@ namespace AcMr.Tests
             Assert.DoesNotContain(name, Host.Macros.MRUList);
             Assert.Equal(1, Count<Line>(l => l.StartPoint == new Point3d(10000, 20, 0)));
         }
+
+        [Fact]
+        public void Failure_AnExceptionDuringPlaybackStillEndsThePlayback()
+        {
+            string name = Host.Record("CIRCLE", "11000,0", "1");
+            NodeModifiedEventHandler failing = (sender, e) => { if (e.Id == NodeModifiedEventArgs.EventId.BeforeInvoked) throw new System.InvalidOperationException("T11"); };
+            RecorderServices.Instance().NodeModified += failing;
+            try
+            {
+                Host.Type(name);
+            }
+            finally
+            {
+                RecorderServices.Instance().NodeModified -= failing;
+            }
+
+            Assert.NotEqual(MacroProxy.StatusFlag.ePlayback, Host.Macros.GetProxy(name).Status);
+        }
     }
 }
