@@ -563,7 +563,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
       handlers = (RecordEventHandler)Delegate.Remove(handlers, value);
       // The sources are unhooked only when the last external handler on all three events is gone,
       // not when one event alone becomes empty.
-      if(bHadHandlers == true && handlers == null)
+      if(bHadHandlers == true && this.HasExternalHandlers == false)
         // handlers removed down to zero, sync
         this.SetupInternalHandlers(false);
     }

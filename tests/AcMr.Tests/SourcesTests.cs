@@ -119,6 +119,25 @@ namespace AcMr.Tests
             Assert.Equal(new Point3d(29003, 4, 0), Application.GetSystemVariable("LASTPOINT"));
         }
 
+        [Fact]
+        public void Services_AHandlerLeftOnOneRecordEventKeepsTheSourcesHookedForTheNextRecording()
+        {
+            IEventSourceManager sources = RecorderServices.Instance().GetDocumentData().EventSourceManager;
+            RecordEventHandler listener = (sender, e) => { };
+            sources.RecordItem += listener;
+            try
+            {
+                Host.Record("CIRCLE", "31000,0", "1");
+                string name = Host.Record("CIRCLE", "31000,10", "1");
+
+                Assert.Single(Host.Macro(name).Children);
+            }
+            finally
+            {
+                sources.RecordItem -= listener;
+            }
+        }
+
         /// <summary>An event source that counts how often the recorder turns it on.</summary>
         public class CountingSource : EventSource
         {
