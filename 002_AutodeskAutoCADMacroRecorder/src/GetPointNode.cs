@@ -579,8 +579,8 @@ namespace Autodesk.AutoCAD.MacroRecorder
 
                 ed.WriteMessage(Prompt + GetValueAsString(false) + "\n");
 
-                // We don't pause while running this transparent command
-                CmdUtil.RunCommand(null);
+                // We don't pause while running this transparent command: it gets the recorded point
+                CmdUtil.RunCommand("_." + AcMrBasePoint, BasePoint);
 
 			}
 

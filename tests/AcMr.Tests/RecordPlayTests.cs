@@ -153,6 +153,19 @@ namespace AcMr.Tests
         }
 
         [Fact]
+        public void Pause_ABasePointNotPausedSuppliesItsRecordedPoint()
+        {
+            string name = Host.Record("ACMRBASEPOINT", "7500,5");
+            IPausable basePoint = Host.Macro(name).Children.OfType<GetBasePointNode>().Single();
+            basePoint.Paused = false;
+            Host.Type("LINE", "7500,50", "7510,50", "");
+
+            Host.Type(name);
+
+            Assert.Equal(new Point3d(7500, 5, 0), Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("LASTPOINT"));
+        }
+
+        [Fact]
         public void Selection_ReplaysPicksAndWindowsAtTheirPointsAndPickfirstWithTheSetAtPlayback()
         {
             string[] lines = { "LINE", "8000,0", "8010,0", "", "LINE", "8000,5", "8010,5", "" };
