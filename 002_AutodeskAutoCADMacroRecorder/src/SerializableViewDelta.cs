@@ -98,7 +98,7 @@ namespace Autodesk.AutoCAD.MacroRecorder {
 
         /// <summary>
         /// Chains a then b: numbers add up, and render mode runs from a's start to b's end. Flip
-        /// flags are ORed, so two flips of one flag still count as one flip.
+        /// flags are XORed, so two flips of one flag cancel out.
         /// </summary>
         public static SerializableViewDelta operator +(SerializableViewDelta a,
                             SerializableViewDelta b) {
@@ -123,15 +123,15 @@ namespace Autodesk.AutoCAD.MacroRecorder {
                                      b.md_BackClipDistance;
 
             d.mPerspectiveEnabled_changed = a.mPerspectiveEnabled_changed
-                                    || b.mPerspectiveEnabled_changed;
+                                    != b.mPerspectiveEnabled_changed;
             d.mFrontClipEnabled_changed = a.mFrontClipEnabled_changed
-                                    || b.mFrontClipEnabled_changed;
+                                    != b.mFrontClipEnabled_changed;
             d.mBackClipEnabled_changed = a.mBackClipEnabled_changed
-                                    || b.mBackClipEnabled_changed;
+                                    != b.mBackClipEnabled_changed;
             d.mFrontClipAtEye_changed = a.mFrontClipAtEye_changed
-                                    || b.mFrontClipAtEye_changed;
+                                    != b.mFrontClipAtEye_changed;
             d.mPaperSpaceView_changed = a.mPaperSpaceView_changed
-                                    || b.mPaperSpaceView_changed;
+                                    != b.mPaperSpaceView_changed;
 
             d.mRenderMode_before = a.mRenderMode_before;
             d.mRenderMode_after = b.mRenderMode_after;

@@ -65,6 +65,17 @@ namespace AcMr.Tests
         }
 
         [Fact]
+        public void ViewDelta_TwoFlipsOfAFlagChainedLeaveItAsItWas()
+        {
+            var off = new SerializableSlimView(new ViewTableRecord());
+            var on = new SerializableSlimView(new ViewTableRecord { PerspectiveEnabled = true });
+
+            SerializableSlimView view = new SerializableSlimView(new ViewTableRecord()) + ((on - off) + (off - on));
+
+            Assert.False(view.PerspectiveEnabled);
+        }
+
+        [Fact]
         public void Sources_InPlaceTextAndToolPaletteDropsAreRecordedAndPlayedBack()
         {
             string name = Host.Record("MTEXT", "27000,0", "27010,5", "T27 note", "TEXT", "27000,10", "T27 line",
