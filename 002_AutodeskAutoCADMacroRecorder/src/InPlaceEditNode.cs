@@ -85,8 +85,7 @@ namespace Autodesk.AutoCAD.MacroRecorder {
            }
            else
             BagExchangeDataHelper<IPEEventArgs.IPEExitStatus>("m_exitStatus",ref m_exitStatus,bSave);
-            // m_styleName is not exchanged here, so after a load StyleName is null and
-            // FindTextStyle falls back to the drawing's current text style.
+            BagExchangeDataHelper<string>("m_styleName", ref m_styleName, bSave);
             BagExchangeDataHelper<int>("m_originalIPEMode", ref m_originalIPEMode, bSave);
             BagExchangeDataHelper<Point3d>("m_pt", ref m_pt, bSave);
             BagExchangeDataHelper<double>("m_textHeight", ref m_textHeight, bSave);
@@ -115,7 +114,7 @@ namespace Autodesk.AutoCAD.MacroRecorder {
             using (Transaction tr = db.TransactionManager.StartTransaction())
             using (var textStyleTable = (TextStyleTable)tr.GetObject(db.TextStyleTableId, OpenMode.ForRead)) {
                 // A null name reaches this lookup when the style could not be read at record time
-                // or after a load.
+                // or the macro was saved without it.
                 if (textStyleTable.Has(name)) {
                     return textStyleTable[name];
                 } else {

@@ -94,6 +94,15 @@ namespace AcMr.Tests
         }
 
         [Fact]
+        public void InPlaceText_TheTextStyleIsSavedWithTheMacro()
+        {
+            string name = Host.Record("MTEXT", "27500,0", "27510,5", "T27 style", "TEXT", "27500,10", "T27 style");
+
+            using (FileStream file = File.OpenRead(Path.Combine(Host.MacroFolder, name + MacroManager.MacroFileExt)))
+                Assert.Equal(new[] { "Standard", "Standard" }, BaseNode.Load(file).Children.Select(c => c.Children.OfType<InPlaceEditNode>().Single().StyleName));
+        }
+
+        [Fact]
         public void PropertyPalette_SetsTheValueAndOpensAPaletteStepButItsComPropertyNodeFailsUnderMono()
         {
             Host.Type("MTEXT", "28000,0", "28010,5", "T28", "28000,0");
