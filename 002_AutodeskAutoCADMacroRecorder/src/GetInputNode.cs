@@ -903,9 +903,9 @@ namespace Autodesk.AutoCAD.MacroRecorder
 
             if (DefaultValue is string)
             {
-                // m_keywords can be null when the node was built without a keyword status. This
-                // line assumes it was filled.
-                if (m_keywords.ContainsKey(DefaultValue.ToString()))
+                // m_keywords is null when the node was built without a keyword status or loaded
+                // without keywords; such a default is then no keyword.
+                if (m_keywords != null && m_keywords.ContainsKey(DefaultValue.ToString()))
                 {
                     if (m_mode != InputModes.Keyword)
                         m_mode = InputModes.Keyword;

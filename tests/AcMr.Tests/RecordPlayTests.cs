@@ -198,6 +198,15 @@ namespace AcMr.Tests
         }
 
         [Fact]
+        public void DefaultValue_AStringDefaultOfANodeWithoutKeywordsConvertsToo()
+        {
+            var input = new GetInputNode("T9", InputModes.String, PromptStatus.OK) { Prompt = "Enter name <T9b>: " };
+
+            Assert.True(input.ConvertToDefaultValueNode());
+            Assert.Equal("T9b", input.Data);
+        }
+
+        [Fact]
         public void Failure_AStepThatFindsNothingStopsThePlaybackAndIsReported()
         {
             Host.Type("LINE", "10000,0", "10010,0", "");
