@@ -45,9 +45,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
         private RecordEventArgs CreateRecordEventArg(INode node, bool bShallowClone)
         {
             RecordEventArgs args = new RecordEventArgs();
-            BaseNode baseNode = (BaseNode)node;
-            // The cast above throws for a non-null node that is not a BaseNode. This test only
-            // catches null.
+            BaseNode baseNode = node as BaseNode;
             if (baseNode == null)
                 return null;
             INode clonedNode = baseNode.Clone();

@@ -158,6 +158,34 @@ namespace AcMr.Tests
             }
         }
 
+        /// <summary>A node of the caller's own, not a BaseNode.</summary>
+        class PlainNode : INode
+        {
+            public event NodeModifiedEventHandler NodeModified { add { } remove { } }
+            public INode Parent { get { return null; } }
+            public IList<INode> Children { get { return new List<INode>(); } }
+            public string NodeId { get { return "T32"; } }
+            public bool Visible { get { return true; } }
+        }
+
+        [Fact]
+        public void Services_ANodeModifiedEventOfANodeThatIsNoBaseNodeIsPassedOverWhileRecording()
+        {
+            var services = (RecorderServices)RecorderServices.Instance();
+            Host.Type("RECORD");
+            services.EventSourceTypes.Add(typeof(MacroCommandInputEventSource));
+            try
+            {
+                var node = new PlainNode();
+                services.FireNodeModified(node, new NodeModifiedEventArgs(node, NodeModifiedEventArgs.EventId.SilentInvoke));
+            }
+            finally
+            {
+                services.EventSourceTypes.Remove(typeof(MacroCommandInputEventSource));
+                Host.Type("STOP");
+            }
+        }
+
         /// <summary>An event source that counts how often the recorder turns it on.</summary>
         public class CountingSource : EventSource
         {
