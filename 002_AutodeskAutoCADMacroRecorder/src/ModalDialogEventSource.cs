@@ -318,6 +318,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
             // The tracked state is reset so that a later enable does not act on stale windows.
             m_dialogStatus = DialogStatus.None;
             m_windowStack.Clear();
+            m_nModalDialogSkipCount = 0;
         }
         public void Dispose()
         {
