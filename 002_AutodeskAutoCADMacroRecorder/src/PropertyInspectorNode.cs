@@ -495,9 +495,9 @@ namespace Autodesk.AutoCAD.MacroRecorder
             get
             {
                 // If no display text was captured, this falls back to the wrapped value's text,
-                // which requires m_value to be non-null.
+                // which is empty when no value was kept.
                 if (string.IsNullOrEmpty(m_valueAsString))
-                    return m_value.ToString();
+                    return (m_value != null) ? m_value.ToString() : string.Empty;
                 return m_valueAsString;
             }
             set
