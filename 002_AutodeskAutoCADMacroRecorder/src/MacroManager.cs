@@ -253,11 +253,11 @@ namespace Autodesk.AutoCAD.MacroRecorder
                     if (MacroProxy.StatusFlag.eRecording == proxy.Status)
                     {
                         proxy.PathName = GetDefaultSavePath(proxy.Macro.Name);
-                        return;
+                        continue;
                     }
 
                     if (proxy.Status == MacroProxy.StatusFlag.ePlayback)
-                        return;
+                        continue;
 
                     m_proxiesColl.Remove(key);
 
