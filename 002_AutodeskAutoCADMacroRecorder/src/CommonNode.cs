@@ -60,12 +60,16 @@ namespace Autodesk.AutoCAD.MacroRecorder
 		// invokes the node. preinit is always called first
 		public InvokeStatus Invoke()
 		{
+			bool bStateSetup = false;
 			try
 			{
 				PreInvoke();
 				FireNodeBeforeInvoked();
 				if( m_enableStateManagement )
+				{
 					StateSetup();
+					bStateSetup = true;
+				}
 				MacroNode macroNode = Util.GetRootNode(this) as MacroNode;
 				if( macroNode != null )
 					macroNode.CurrentPlaybackNode = this;
@@ -74,7 +78,8 @@ namespace Autodesk.AutoCAD.MacroRecorder
 			finally
 			{
 				FireNodeInvoked();
-				if( m_enableStateManagement )
+				// only a state that StateSetup pushed is popped
+				if( bStateSetup )
 					StateCleanup();
 			}
 		}
