@@ -70,9 +70,9 @@ namespace Autodesk.AutoCAD.MacroRecorder
 
         public virtual bool HasChanged(StateFlag s1, StateFlag s2)
         {
-            // Two identical flags are reported as changed.
+            // A state compared with itself has not changed.
             if (s1.Equals(s2))
-                return true;
+                return false;
 
             V value1 = default(V);
             V value2 = default(V);

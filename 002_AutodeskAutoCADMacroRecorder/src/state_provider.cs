@@ -58,7 +58,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
         public override bool HasChanged(StateFlag s1, StateFlag s2)
         {
             if (s1.Equals(s2))
-                return true;
+                return false;
             Version v1 = null, v2 = null;
             switch (s1)
             {
@@ -337,7 +337,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
                 else if (m_valuetype.Equals(typeof(int)))
                     m_value = int.Parse(v);
                 else if (m_valuetype.Equals(typeof(double)))
-                    m_value = double.Parse(v);
+                    m_value = double.Parse(v, System.Globalization.CultureInfo.InvariantCulture);
                 else if (m_valuetype.Equals(typeof(long)))
                     m_value = long.Parse(v);
                 else if (m_valuetype.Equals(typeof(string)))
