@@ -28,7 +28,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
                     // Changes that happen while VPORTS is running are not recorded.
                     if (string.Compare("VPORTS", cmd, true) == 0)
                         return;
-                    if (string.Compare(e.Name, "SETVAR", true) == 0)
+                    if (string.Compare("SETVAR", cmd, true) == 0)
                         return;
                     RecordEventArgs rea = new RecordEventArgs();
                     // The value is read again at the time of the event, not taken from the event
