@@ -384,7 +384,7 @@ namespace Autodesk.AutoCAD.MacroRecorder {
                     WriteMessage(nameTooLongMessage + "\n");
                 } else {
                     DebugUtil.Assert(false, "Invalid usage of task dialog: InvalidName");
-                    throw new ArgumentException("status", "Invalid MacroNameStatus");
+                    throw new ArgumentException("Invalid MacroNameStatus", "status");
                 }
             }
         }
@@ -626,7 +626,8 @@ namespace Autodesk.AutoCAD.MacroRecorder {
                 return;
             }
             Editor ed = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor;
-            ed.WriteMessage(message + "\n", items);
+            // The message is a format only when items are given, so braces in plain text print.
+            ed.WriteMessage("{0}\n", items.Length > 0 ? string.Format(message, items) : message);
         }
 
         private YesNoCancelResult PromptForYesNo(string question, YesNoCancelResult def) {
