@@ -275,8 +275,11 @@ namespace Autodesk.AutoCAD.MacroRecorder
             if (status != InvokeStatus.OK)
                 return status;
 
-            if (Host == null)
+            object host = Host;
+            if (host == null)
                 throw new ArgumentException("Empty property object", "host");
+            // Host creates a new COM object on each read, so this one is released at once.
+            Marshal.ReleaseComObject(host);
 
             string sErrMsg = null;
             Guid filterCLSID = Guid.Empty;
@@ -477,7 +480,11 @@ namespace Autodesk.AutoCAD.MacroRecorder
                         var wrapCollPtr = new List<IPropertyValueWrapper>(arr.Length);
                         foreach (object o in arr)
                         {
-                            wrapCollPtr.Add(COMObjectToObject(o));
+                            IPropertyValueWrapper elem = COMObjectToObject(o);
+                            // An element of a type that is not listed drops the whole array.
+                            if (elem == null)
+                                return null;
+                            wrapCollPtr.Add(elem);
                         }
                         return new CollectionPropertyWrapper(wrapCollPtr);
                     }
