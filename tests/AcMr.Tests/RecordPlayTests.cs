@@ -1,5 +1,8 @@
 using System.IO;
 using System.Linq;
+using System.Runtime.Serialization;
+using System.Runtime.Serialization.Formatters.Binary;
+using System.Text;
 using Autodesk.AutoCAD.Colors;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.EditorInput;
@@ -128,6 +131,16 @@ namespace AcMr.Tests
         }
 
         [Fact]
+        public void Load_RefusesAFileThatHoldsATypeNoMacroHolds()
+        {
+            var stream = new MemoryStream();
+            new BinaryFormatter().Serialize(stream, new StringBuilder("T6"));
+            stream.Position = 0;
+
+            Assert.Throws<SerializationException>(() => BaseNode.Load(stream));
+        }
+
+        [Fact]
         public void Pause_AsksTheUserForTheInputAndTheRelativePointsFollowIt()
         {
             string name = Host.Record("REQUEST", "LINE", "7000,0", "@10,0", "");
@@ -137,6 +150,19 @@ namespace AcMr.Tests
 
             Host.AssertInOrder(transcript, "Specify first point: 7200,50", "Specify next point: 7210,50");
             Assert.Equal(1, Count<Line>(l => l.StartPoint == new Point3d(7200, 50, 0) && l.EndPoint == new Point3d(7210, 50, 0)));
+        }
+
+        [Fact]
+        public void Pause_ABasePointNotPausedSuppliesItsRecordedPoint()
+        {
+            string name = Host.Record("ACMRBASEPOINT", "7500,5");
+            IPausable basePoint = Host.Macro(name).Children.OfType<GetBasePointNode>().Single();
+            basePoint.Paused = false;
+            Host.Type("LINE", "7500,50", "7510,50", "");
+
+            Host.Type(name);
+
+            Assert.Equal(new Point3d(7500, 5, 0), Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("LASTPOINT"));
         }
 
         [Fact]
@@ -172,6 +198,15 @@ namespace AcMr.Tests
         }
 
         [Fact]
+        public void DefaultValue_AStringDefaultOfANodeWithoutKeywordsConvertsToo()
+        {
+            var input = new GetInputNode("T9", InputModes.String, PromptStatus.OK) { Prompt = "Enter name <T9b>: " };
+
+            Assert.True(input.ConvertToDefaultValueNode());
+            Assert.Equal("T9b", input.Data);
+        }
+
+        [Fact]
         public void Failure_AStepThatFindsNothingStopsThePlaybackAndIsReported()
         {
             Host.Type("LINE", "10000,0", "10010,0", "");
@@ -183,6 +218,24 @@ namespace AcMr.Tests
             Assert.DoesNotContain("playback complete", transcript);
             Assert.DoesNotContain(name, Host.Macros.MRUList);
             Assert.Equal(1, Count<Line>(l => l.StartPoint == new Point3d(10000, 20, 0)));
+        }
+
+        [Fact]
+        public void Failure_AnExceptionDuringPlaybackStillEndsThePlayback()
+        {
+            string name = Host.Record("CIRCLE", "11000,0", "1");
+            NodeModifiedEventHandler failing = (sender, e) => { if (e.Id == NodeModifiedEventArgs.EventId.BeforeInvoked) throw new System.InvalidOperationException("T11"); };
+            RecorderServices.Instance().NodeModified += failing;
+            try
+            {
+                Host.Type(name);
+            }
+            finally
+            {
+                RecorderServices.Instance().NodeModified -= failing;
+            }
+
+            Assert.NotEqual(MacroProxy.StatusFlag.ePlayback, Host.Macros.GetProxy(name).Status);
         }
     }
 }

@@ -65,6 +65,17 @@ namespace AcMr.Tests
         }
 
         [Fact]
+        public void ViewDelta_TwoFlipsOfAFlagChainedLeaveItAsItWas()
+        {
+            var off = new SerializableSlimView(new ViewTableRecord());
+            var on = new SerializableSlimView(new ViewTableRecord { PerspectiveEnabled = true });
+
+            SerializableSlimView view = new SerializableSlimView(new ViewTableRecord()) + ((on - off) + (off - on));
+
+            Assert.False(view.PerspectiveEnabled);
+        }
+
+        [Fact]
         public void Sources_InPlaceTextAndToolPaletteDropsAreRecordedAndPlayedBack()
         {
             string name = Host.Record("MTEXT", "27000,0", "27010,5", "T27 note", "TEXT", "27000,10", "T27 line",
@@ -80,6 +91,15 @@ namespace AcMr.Tests
             Assert.Equal(2, Host.Entities.OfType<DBText>().Count(t => t.Position == new Point3d(27000, 10, 0) && t.TextString == "T27 line"));
             Assert.Equal(2, Host.Entities.OfType<Circle>().Count(c => c.Center == new Point3d(27000, 20, 0)));
             Assert.Equal(2, Host.Entities.OfType<MText>().Count(m => m.Location == new Point3d(27000, 30, 0) && m.Contents == "NOTE"));
+        }
+
+        [Fact]
+        public void InPlaceText_TheTextStyleIsSavedWithTheMacro()
+        {
+            string name = Host.Record("MTEXT", "27500,0", "27510,5", "T27 style", "TEXT", "27500,10", "T27 style");
+
+            using (FileStream file = File.OpenRead(Path.Combine(Host.MacroFolder, name + MacroManager.MacroFileExt)))
+                Assert.Equal(new[] { "Standard", "Standard" }, BaseNode.Load(file).Children.Select(c => c.Children.OfType<InPlaceEditNode>().Single().StyleName));
         }
 
         [Fact]
@@ -117,6 +137,53 @@ namespace AcMr.Tests
             Host.Type(name, "ACMRBASEPOINT", "29003,4");
             Assert.Empty(Host.Entities.OfType<Line>().Where(l => l.StartPoint.X == 29000));
             Assert.Equal(new Point3d(29003, 4, 0), Application.GetSystemVariable("LASTPOINT"));
+        }
+
+        [Fact]
+        public void Services_AHandlerLeftOnOneRecordEventKeepsTheSourcesHookedForTheNextRecording()
+        {
+            IEventSourceManager sources = RecorderServices.Instance().GetDocumentData().EventSourceManager;
+            RecordEventHandler listener = (sender, e) => { };
+            sources.RecordItem += listener;
+            try
+            {
+                Host.Record("CIRCLE", "31000,0", "1");
+                string name = Host.Record("CIRCLE", "31000,10", "1");
+
+                Assert.Single(Host.Macro(name).Children);
+            }
+            finally
+            {
+                sources.RecordItem -= listener;
+            }
+        }
+
+        /// <summary>A node of the caller's own, not a BaseNode.</summary>
+        class PlainNode : INode
+        {
+            public event NodeModifiedEventHandler NodeModified { add { } remove { } }
+            public INode Parent { get { return null; } }
+            public IList<INode> Children { get { return new List<INode>(); } }
+            public string NodeId { get { return "T32"; } }
+            public bool Visible { get { return true; } }
+        }
+
+        [Fact]
+        public void Services_ANodeModifiedEventOfANodeThatIsNoBaseNodeIsPassedOverWhileRecording()
+        {
+            var services = (RecorderServices)RecorderServices.Instance();
+            Host.Type("RECORD");
+            services.EventSourceTypes.Add(typeof(MacroCommandInputEventSource));
+            try
+            {
+                var node = new PlainNode();
+                services.FireNodeModified(node, new NodeModifiedEventArgs(node, NodeModifiedEventArgs.EventId.SilentInvoke));
+            }
+            finally
+            {
+                services.EventSourceTypes.Remove(typeof(MacroCommandInputEventSource));
+                Host.Type("STOP");
+            }
         }
 
         /// <summary>An event source that counts how often the recorder turns it on.</summary>
