@@ -213,11 +213,11 @@ Public Class PDFTransTests
         Next
         Dim f = ShowMain()
         UI.Expect(UI.Press("No"))
-        f.OptionsToolStripMenuItem.PerformClick()
+        f.PurgeImagesToolStripMenuItem.PerformClick()
         Assert.True(File.Exists(temp))
 
         UI.Expect(UI.Press("Yes"))
-        f.OptionsToolStripMenuItem.PerformClick()
+        f.PurgeImagesToolStripMenuItem.PerformClick()
         Assert.False(File.Exists(temp))
         Assert.True(File.Exists(other))
         Assert.True(File.Exists(nested))
@@ -234,7 +234,7 @@ Public Class PDFTransTests
                       shown = about.GetType().Name
                       UI.Press("OK")(about)
                   End Sub)
-        f.AboutToolStripMenuItem1.PerformClick()
+        f.AboutToolStripMenuItem.PerformClick()
         Assert.Equal("frmAbout1", shown)
 
         f.ExitToolStripMenuItem.PerformClick()
