@@ -32,7 +32,7 @@ Partial Public Class frmOpenPDF
             End Try
         End If
     End Sub
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmOpenPDF_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
             ' In command-line mode the work is deferred to Timer1, whose 1000 ms interval lets the
@@ -63,7 +63,7 @@ Partial Public Class frmOpenPDF
     ''' engine writes to the destination's folder and name (beside the source PDF when it is empty)
     ''' and counts as successful only when its output file exists afterwards.
     ''' </summary>
-    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConvert.Click
+    Private Sub btnConvert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConvert.Click
         Try
             btnSource.Enabled = False
             GdViewer1.Clear()
@@ -204,7 +204,7 @@ Partial Public Class frmOpenPDF
 
     End Function
     ''' <summary>
-    ''' Any exception returns False, so btnOpen_Click moves on to the next engine. On success,
+    ''' Any exception returns False, so btnConvert_Click moves on to the next engine. On success,
     ''' txtDestFile shows the file that was found and the viewer displays it.
     ''' </summary>
     Private Function VeryPDFExtractTif(ByVal inPDF As String, ByVal iscolor As Boolean) As Boolean
@@ -329,7 +329,7 @@ Partial Public Class frmOpenPDF
     End Function
     ''' <summary>
     ''' Converts only page 1 of the PDF, whatever the page count. An exception or a zero image ID
-    ''' returns False, which lets btnOpen_Click fall through to rendering.
+    ''' returns False, which lets btnConvert_Click fall through to rendering.
     ''' </summary>
     Private Function GDPicExtractTIF(ByVal inPDF As String, ByVal isColor As Boolean) As Boolean
         Try

@@ -2,14 +2,14 @@ Imports DevComponents.DotNetBar
 Imports System.Windows.Forms
 Public Class frmSaveTIF
 
-    Private Sub frmSavePDF_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub frmSaveTIF_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
         Try
         Catch ex As Exception
         End Try
 
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmSaveTIF_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         SaveFileDialog1.FileName = ""
         SaveFileDialog1.Filter = "PDF Document (*.pdf)|*.pdf"
 
