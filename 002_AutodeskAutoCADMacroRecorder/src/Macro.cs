@@ -572,7 +572,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
                 this.ExchangeField<SerializableFullSubentityPath>(0, ref fsep, bSave);
                 this.ExchangeField<IntPtr>(1, ref ptr, bSave);
                 this.ExchangeField<SelectionMethod>(2, ref selectionMethod, bSave);
-                this.Data = new SelectedSubObject(fsep.Data, (SelectionMethod)selectionMethod, ptr);
+                this.Data = new SelectedSubObject(fsep.Data, selectionMethod, ptr);
             }
         }
     }

@@ -72,7 +72,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
 
             #region invoking node
             // arguments for event can have null in it
-            INode node = ea.Node as INode;
+            INode node = ea.Node;
             if (node == null)
                 return;
             if (ea.Id == NodeModifiedEventArgs.EventId.BeforeInvoked)

@@ -345,7 +345,7 @@ namespace Autodesk.AutoCAD.MacroRecorder
 
                 // Assumes DYNMODE comes back boxed as a short. A different boxed type would make
                 // this unboxing throw.
-                var dynmode = (short)(object)QUADATOR.GetSystemVariable("DYNMODE");
+                var dynmode = (short)QUADATOR.GetSystemVariable("DYNMODE");
                 if (((int)commandFlag & (int)ExtendedCommandFlags.LispCommand) > 0 && dynmode > 0)
                 {
                     TaskDialogUtil.CommandNotRecordedOnDYNMODEChoice choice =
