@@ -135,21 +135,21 @@ namespace Autodesk.AutoCAD.MacroRecorder
             // Only empty nodes are removed, so a filter node that recorded something is kept.
             if ((node != null) && (node.Children.Count == 0))
             {
-                INode node2 = node.Parent;
-                bool bValidParent = (node2 is IPropertyPaletteNode) || (node2 is IMacroNode);
+                INode parentNode = node.Parent;
+                bool bValidParent = (parentNode is IPropertyPaletteNode) || (parentNode is IMacroNode);
                 DebugUtil.Assert(bValidParent);
                 if (!bValidParent)
                     return;
 
-                if (node2 != null && node2.Children.Count != 0)
+                if (parentNode != null && parentNode.Children.Count != 0)
                 {
-                    int index = node2.Children.IndexOf(node);
+                    int index = parentNode.Children.IndexOf(node);
                     Util.print(LocalResources.REMOVE_OPM_NODE + "\n");
-                    node2.Children.RemoveAt(index);
+                    parentNode.Children.RemoveAt(index);
                 }
                 //If it comes from closing the property palette, it will keep removing the parent nodes until it reaches the bottom
                 if(bRecursive == true)
-                    RemoveNode(node2, bRecursive);
+                    RemoveNode(parentNode, bRecursive);
             }
         }
 
