@@ -207,7 +207,7 @@ Public Class frmOpenPDF
             txtBoxPDFFile.Text = OpenFileDialog1.FileName
             GdViewer1.SetLicenseNumber("YOUR-GDPICTURE-LICENSE-KEY")
             viewerID = GdViewer1.DisplayFromFile(txtBoxPDFFile.Text)
-            GdViewer1.ZoomMode = 3
+            GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
             PDFInputFile = OpenFileDialog1.FileName
             blnTIFSaved = False
 
@@ -275,7 +275,7 @@ Public Class frmOpenPDF
 
                 'normal preview return
                 For page = 1 To iPageCount
-                    If status = 0 Then
+                    If status = GdPictureStatus.OK Then
                         pdf.SelectPage(page)
                         ' cmbResolution2 is hidden and starts at "200". Text that is not a number
                         ' throws a FormatException, which the Catch below reports.
@@ -452,7 +452,7 @@ TryHighDensity:
                 If myStatus <> GdPictureStatus.OK Then
                     MsgBox("Warning, this file cannot be displayed, but may have converted" & vbCrLf & "Please try a lower resolution")
                 End If
-                GdViewer1.ZoomMode = 3
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
             Else
                 blnTIFSaved = False
@@ -606,7 +606,7 @@ TryHighDensity:
                 Else
                     blnPreview = True
                     Dim iID As Integer = GdViewer1.DisplayFromFile(OutputFilePath)
-                    GdViewer1.ZoomMode = 3
+                    GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 End If
             Else
                 blnTIFSaved = False
@@ -704,7 +704,7 @@ TryHighDensity:
                 If myStatus <> GdPictureStatus.OK Then
                     MsgBox("Warning, this file cannot be displayed, but may have converted" & vbCrLf & "Please try a lower resolution")
                 End If
-                GdViewer1.ZoomMode = 3
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
             Else
                 blnTIFSaved = False
