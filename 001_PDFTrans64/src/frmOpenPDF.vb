@@ -257,7 +257,7 @@ Public Class frmOpenPDF
             End If
             sDate = Year(CurDate) & "-" & sMonth & "-" & sDay
             sTime = Format(Now, "HHmmssfff")
-            ' The fixed prefix must match the filter in OptionsToolStripMenuItem_Click, which
+            ' The fixed prefix must match the filter in PurgeImagesToolStripMenuItem_Click, which
             ' compares it in lowercase, or Purge Images will not find these files. Two calls in
             ' the same millisecond would get the same name.
             sOutFile = TEMPPath & "BRIDAVIK-" & sDate & "-" & sTime & ".tif"
@@ -527,7 +527,7 @@ TryHighDensity:
         Me.Close()
     End Sub
 
-    Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
+    Private Sub HomeToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HomeToolStripMenuItem.Click
         System.Diagnostics.Process.Start("http://www.bridavik.example/")
 
     End Sub
@@ -545,7 +545,7 @@ TryHighDensity:
     ''' the file name. Images already attached to drawings point at these files. A locked file
     ''' is left in place and the purge goes on.
     ''' </summary>
-    Private Sub OptionsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsToolStripMenuItem.Click
+    Private Sub PurgeImagesToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PurgeImagesToolStripMenuItem.Click
         Dim Result As String = System.IO.Path.GetTempPath()
         Dim F As String
         Dim answer As MsgBoxResult = MsgBox("OK to delete temporary TIF Images?", MsgBoxStyle.YesNo)
