@@ -12,7 +12,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.GraphicsInterface
 Imports Autodesk.AutoCAD.Geometry
-Imports quadatorApp = Autodesk.AutoCAD.ApplicationServices.Application
+Imports acadApp = Autodesk.AutoCAD.ApplicationServices.Application
 Imports System.Runtime.InteropServices
 
 ''' <summary>
