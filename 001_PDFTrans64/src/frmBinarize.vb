@@ -67,13 +67,11 @@ Public Class frmBinarize
         If Infile <> "" Then
             Dim tempViewer As New GdPicture.GdViewer
             Dim gdImage1 As New GdPicture.GdPictureImaging
-            Dim gdPicture1 As String
             Dim noPage As Integer
-            gdPicture1 = Infile
 
             ' Swaps the last three characters for "tif", e.g. "C:\scans\plan.jpg" becomes
             ' "C:\scans\plan.tif".
-            Dim filePath As String = Mid$(gdPicture1, 1, Math.Max(Len(gdPicture1) - 3, 0)) & "tif"
+            Dim filePath As String = Mid$(Infile, 1, Math.Max(Len(Infile) - 3, 0)) & "tif"
             Dim threshold As Integer = CInt(Val(cmbResolution.Text))
             Dim status As GdPictureStatus = GdPictureStatus.OK
             Dim result As Boolean
