@@ -225,7 +225,7 @@ Public Class frmOpenPDF
             txtBoxPDFFile.Text = OpenFileDialog1.FileName
             GdViewer1.SetLicenseNumber("GDPICTURE_LICENSE_KEY_2")
             viewerID = GdViewer1.DisplayFromFile(txtBoxPDFFile.Text)
-            GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+            GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
             PDFInputFile = OpenFileDialog1.FileName
             blnTIFSaved = False
         End If
@@ -517,7 +517,7 @@ Public Class frmOpenPDF
                            + vbCrLf + "Please try a lower resolution")
                 End If
 
-                GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
 
             Else
@@ -676,7 +676,7 @@ Public Class frmOpenPDF
                 blnPreview = True
 
                 stat = GdViewer1.DisplayFromFile(OutputFilePath)
-                GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
 
             Else
                 blnTIFSaved = False
@@ -811,7 +811,7 @@ Public Class frmOpenPDF
                            + vbCrLf + "Please try a lower resolution")
                 End If
 
-                GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
 
             Else
