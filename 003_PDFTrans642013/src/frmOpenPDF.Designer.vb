@@ -44,8 +44,8 @@ Partial Class frmOpenPDF
         Me.SplitContainer2 = New System.Windows.Forms.SplitContainer()
         Me.btnOpen = New DevComponents.DotNetBar.ButtonX()
         Me.MenuStrip1 = New System.Windows.Forms.MenuStrip()
-        Me.OptionsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
-        Me.AboutToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.PurgeImagesToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.HomeToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.AboutToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem()
         Me.PictureBox2 = New System.Windows.Forms.PictureBox()
         Me.Label4 = New System.Windows.Forms.Label()
@@ -334,24 +334,24 @@ Partial Class frmOpenPDF
         '
         'MenuStrip1
         '
-        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OptionsToolStripMenuItem, Me.AboutToolStripMenuItem, Me.AboutToolStripMenuItem1})
+        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PurgeImagesToolStripMenuItem, Me.HomeToolStripMenuItem, Me.AboutToolStripMenuItem1})
         Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
         Me.MenuStrip1.Name = "MenuStrip1"
         Me.MenuStrip1.Size = New System.Drawing.Size(640, 24)
         Me.MenuStrip1.TabIndex = 27
         Me.MenuStrip1.Text = "MenuStrip1"
         '
-        'OptionsToolStripMenuItem
+        'PurgeImagesToolStripMenuItem
         '
-        Me.OptionsToolStripMenuItem.Name = "OptionsToolStripMenuItem"
-        Me.OptionsToolStripMenuItem.Size = New System.Drawing.Size(91, 20)
-        Me.OptionsToolStripMenuItem.Text = "Purge Images"
+        Me.PurgeImagesToolStripMenuItem.Name = "PurgeImagesToolStripMenuItem"
+        Me.PurgeImagesToolStripMenuItem.Size = New System.Drawing.Size(91, 20)
+        Me.PurgeImagesToolStripMenuItem.Text = "Purge Images"
         '
-        'AboutToolStripMenuItem
+        'HomeToolStripMenuItem
         '
-        Me.AboutToolStripMenuItem.Name = "AboutToolStripMenuItem"
-        Me.AboutToolStripMenuItem.Size = New System.Drawing.Size(52, 20)
-        Me.AboutToolStripMenuItem.Text = "Home"
+        Me.HomeToolStripMenuItem.Name = "HomeToolStripMenuItem"
+        Me.HomeToolStripMenuItem.Size = New System.Drawing.Size(52, 20)
+        Me.HomeToolStripMenuItem.Text = "Home"
         '
         'AboutToolStripMenuItem1
         '
@@ -440,8 +440,8 @@ Partial Class frmOpenPDF
     Friend WithEvents sldContrast As DevComponents.DotNetBar.Controls.Slider
     Friend WithEvents LabelX1 As DevComponents.DotNetBar.LabelX
     Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
-    Friend WithEvents OptionsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents AboutToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PurgeImagesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HomeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents AboutToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents lblPageCount As System.Windows.Forms.Label
     Friend WithEvents lblType As System.Windows.Forms.Label

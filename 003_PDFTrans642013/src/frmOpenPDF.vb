@@ -585,7 +585,7 @@ Public Class frmOpenPDF
         Me.Close()
     End Sub
 
-    Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
+    Private Sub HomeToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HomeToolStripMenuItem.Click
         System.Diagnostics.Process.Start("http://www.bridavik.example/")
     End Sub
 
@@ -600,7 +600,7 @@ Public Class frmOpenPDF
     ''' are not searched. This includes the image just converted, so a later attach may find no
     ''' file. A locked file is left in place and the purge goes on.
     ''' </summary>
-    Private Sub OptionsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsToolStripMenuItem.Click
+    Private Sub PurgeImagesToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PurgeImagesToolStripMenuItem.Click
 
         Dim guidString As String = System.Guid.NewGuid.ToString()
         Dim tempFolderName As String = System.IO.Path.GetTempPath()
