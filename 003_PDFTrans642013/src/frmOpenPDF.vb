@@ -789,23 +789,21 @@ Public Class frmOpenPDF
                 'View extracted TIF
                 GdViewer1.SetLicenseNumberUpgrade("GDPICTURE_LICENSE_KEY_1", "GDPICTURE_LICENSE_KEY_2")
                 myImage.SetLicenseNumberUpgrade("GDPICTURE_LICENSE_KEY_1", "GDPICTURE_LICENSE_KEY_2")
-                ' tStatus holds the image handle that CreateGdPictureImageFromFile returns, not a
-                ' status.
-                Dim tStatus As Integer = myImage.CreateGdPictureImageFromFile(ReturnTIFFile)
+                Dim imageID As Integer = myImage.CreateGdPictureImageFromFile(ReturnTIFFile)
                 Dim iBlackCount As Double
-                iBlackCount = myImage.CountColor(tStatus, Color.Black)
+                iBlackCount = myImage.CountColor(imageID, Color.Black)
                 Dim iWhiteCount As Double
-                iWhiteCount = myImage.CountColor(tStatus, Color.White)
+                iWhiteCount = myImage.CountColor(imageID, Color.White)
                 ' An image with more black than white pixels is inverted for display only. The
                 ' file on disk is not rewritten, so the attached image may still be the uninverted
                 ' one.
                 If iBlackCount > iWhiteCount Then
-                    myImage.FxNegative(tStatus)
+                    myImage.FxNegative(imageID)
                 End If
 
                 GdViewer1.SilentMode = True
                 Dim statResult As GdPictureStatus
-                statResult = GdViewer1.DisplayFromGdPictureImage(tStatus)
+                statResult = GdViewer1.DisplayFromGdPictureImage(imageID)
                 If statResult <> GdPictureStatus.OK Then
                     MsgBox("Warning, this file cannot be displayed, but may have converted" _
                            + vbCrLf + "Please try a lower resolution")
