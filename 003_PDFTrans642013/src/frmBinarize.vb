@@ -58,17 +58,15 @@ Public Class frmBinarize
         Dim theStatus As GdPictureStatus
         Dim Viewer As New GdPicture.GdViewer
         Dim tempname As String
-        Dim myImage As String
 
         If Infile = "" Then
             MsgBox("Can't open file: " & Infile)
             Exit Sub
         End If
         Dim imaging As New GdPicture.GdPictureImaging
-        myImage = Infile
         ' Swaps the last three characters for "tif", e.g. "C:\a\scan.jpg" becomes "C:\a\scan.tif".
         ' This assumes a three-letter extension.
-        tempname = Mid(myImage, 1, Math.Max(Len(myImage) - 3, 0)) & "tif"
+        tempname = Mid(Infile, 1, Math.Max(Len(Infile) - 3, 0)) & "tif"
         DPI = CInt(Val(cmbResolution.Text))
         theStatus = GdPictureStatus.OK
         Viewer.SetLicenseNumber("YOUR-GDPICTURE-LICENSE-KEY")
