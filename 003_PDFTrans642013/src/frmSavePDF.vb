@@ -36,12 +36,12 @@ Public Class frmSavePDF
     End Sub
     Private Sub tifToPDF(ByVal inFile As String, ByVal outFile As String)
         Try
-            Dim livePDFFile As String
+            Dim title As String
             Dim GdImaging As New GdPicture.GdPictureImaging
             GdImaging.SetLicenseNumber("YOUR_GDPICTURE_LICENSE_KEY")
             ' Folder and extension are dropped for the document details, so "C:\out\plan.pdf"
             ' gives "plan".
-            livePDFFile = System.IO.Path.GetFileNameWithoutExtension(outFile)
+            title = System.IO.Path.GetFileNameWithoutExtension(outFile)
 
             ' If the old file is locked, Delete throws and no PDF is written.
             If System.IO.File.Exists(outFile) Then
@@ -52,10 +52,10 @@ Public Class frmSavePDF
             '  Load the GdPicture Image
             Dim ImgId As String = GdImaging.CreateGdPictureImageFromFile(inFile)
             If Me.chkApplyPassword.Checked Then
-                i = GdImaging.SaveAsPDF(CInt(ImgId), outFile, livePDFFile, "Example Software Ltd.", "", "", "Raster PDF Importer",
+                i = GdImaging.SaveAsPDF(CInt(ImgId), outFile, title, "Example Software Ltd.", "", "", "Raster PDF Importer",
                                         PdfEncryption.PdfEncryption128BitAES, PdfRight.PdfRightAll, Me.txtPassword.Text, Me.txtPassword.Text)
             Else
-                i = GdImaging.SaveAsPDF(CInt(ImgId), outFile, False, livePDFFile, "Raster PDF Importer", "Example Software Ltd.", "", "Example Software Ltd.")
+                i = GdImaging.SaveAsPDF(CInt(ImgId), outFile, False, title, "Raster PDF Importer", "Example Software Ltd.", "", "Example Software Ltd.")
             End If
 
 
