@@ -279,7 +279,7 @@ Partial Class frmSavePDFSilent
         Me.Controls.Add(Me.ButtonX1)
         Me.Controls.Add(Me.Label1)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
-        Me.Name = "frmSavePDF"
+        Me.Name = "frmSavePDFSilent"
         Me.Text = "PDF Exporter "
         Me.GroupPanel1.ResumeLayout(False)
         Me.GroupPanel2.ResumeLayout(False)

@@ -6,7 +6,7 @@ Imports Autodesk.AutoCAD.Runtime
 Imports System.IO.Path
 Public Class frmSaveTIF
 
-    Private Sub frmSavePDF_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub frmSaveTIF_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         Try
             If blnTIFSaved = True Then
                 ' The quotes keep a path containing spaces as one entry, since a space would end
