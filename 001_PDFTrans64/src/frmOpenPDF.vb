@@ -12,7 +12,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.GraphicsInterface
 Imports Autodesk.AutoCAD.Geometry
-Imports quadatorApp = Autodesk.AutoCAD.ApplicationServices.Application
+Imports acadApp = Autodesk.AutoCAD.ApplicationServices.Application
 Imports System.Runtime.InteropServices
 
 ''' <summary>
@@ -207,7 +207,7 @@ Public Class frmOpenPDF
             txtBoxPDFFile.Text = OpenFileDialog1.FileName
             GdViewer1.SetLicenseNumber("YOUR-GDPICTURE-LICENSE-KEY")
             viewerID = GdViewer1.DisplayFromFile(txtBoxPDFFile.Text)
-            GdViewer1.ZoomMode = 3
+            GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
             PDFInputFile = OpenFileDialog1.FileName
             blnTIFSaved = False
 
@@ -257,7 +257,7 @@ Public Class frmOpenPDF
             End If
             sDate = Year(CurDate) & "-" & sMonth & "-" & sDay
             sTime = Format(Now, "HHmmssfff")
-            ' The fixed prefix must match the filter in OptionsToolStripMenuItem_Click, which
+            ' The fixed prefix must match the filter in PurgeImagesToolStripMenuItem_Click, which
             ' compares it in lowercase, or Purge Images will not find these files. Two calls in
             ' the same millisecond would get the same name.
             sOutFile = TEMPPath & "BRIDAVIK-" & sDate & "-" & sTime & ".tif"
@@ -275,7 +275,7 @@ Public Class frmOpenPDF
 
                 'normal preview return
                 For page = 1 To iPageCount
-                    If status = 0 Then
+                    If status = GdPictureStatus.OK Then
                         pdf.SelectPage(page)
                         ' cmbResolution2 is hidden and starts at "200". Text that is not a number
                         ' throws a FormatException, which the Catch below reports.
@@ -452,7 +452,7 @@ TryHighDensity:
                 If myStatus <> GdPictureStatus.OK Then
                     MsgBox("Warning, this file cannot be displayed, but may have converted" & vbCrLf & "Please try a lower resolution")
                 End If
-                GdViewer1.ZoomMode = 3
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
             Else
                 blnTIFSaved = False
@@ -527,7 +527,7 @@ TryHighDensity:
         Me.Close()
     End Sub
 
-    Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
+    Private Sub HomeToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HomeToolStripMenuItem.Click
         System.Diagnostics.Process.Start("http://www.bridavik.example/")
 
     End Sub
@@ -545,7 +545,7 @@ TryHighDensity:
     ''' the file name. Images already attached to drawings point at these files. A locked file
     ''' is left in place and the purge goes on.
     ''' </summary>
-    Private Sub OptionsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsToolStripMenuItem.Click
+    Private Sub PurgeImagesToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PurgeImagesToolStripMenuItem.Click
         Dim Result As String = System.IO.Path.GetTempPath()
         Dim F As String
         Dim answer As MsgBoxResult = MsgBox("OK to delete temporary TIF Images?", MsgBoxStyle.YesNo)
@@ -606,7 +606,7 @@ TryHighDensity:
                 Else
                     blnPreview = True
                     Dim iID As Integer = GdViewer1.DisplayFromFile(OutputFilePath)
-                    GdViewer1.ZoomMode = 3
+                    GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 End If
             Else
                 blnTIFSaved = False
@@ -704,7 +704,7 @@ TryHighDensity:
                 If myStatus <> GdPictureStatus.OK Then
                     MsgBox("Warning, this file cannot be displayed, but may have converted" & vbCrLf & "Please try a lower resolution")
                 End If
-                GdViewer1.ZoomMode = 3
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
             Else
                 blnTIFSaved = False

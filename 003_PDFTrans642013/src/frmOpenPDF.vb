@@ -225,7 +225,7 @@ Public Class frmOpenPDF
             txtBoxPDFFile.Text = OpenFileDialog1.FileName
             GdViewer1.SetLicenseNumber("GDPICTURE_LICENSE_KEY_2")
             viewerID = GdViewer1.DisplayFromFile(txtBoxPDFFile.Text)
-            GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+            GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
             PDFInputFile = OpenFileDialog1.FileName
             blnTIFSaved = False
         End If
@@ -517,7 +517,7 @@ Public Class frmOpenPDF
                            + vbCrLf + "Please try a lower resolution")
                 End If
 
-                GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
 
             Else
@@ -585,7 +585,7 @@ Public Class frmOpenPDF
         Me.Close()
     End Sub
 
-    Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
+    Private Sub HomeToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HomeToolStripMenuItem.Click
         System.Diagnostics.Process.Start("http://www.bridavik.example/")
     End Sub
 
@@ -600,7 +600,7 @@ Public Class frmOpenPDF
     ''' are not searched. This includes the image just converted, so a later attach may find no
     ''' file. A locked file is left in place and the purge goes on.
     ''' </summary>
-    Private Sub OptionsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OptionsToolStripMenuItem.Click
+    Private Sub PurgeImagesToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PurgeImagesToolStripMenuItem.Click
 
         Dim guidString As String = System.Guid.NewGuid.ToString()
         Dim tempFolderName As String = System.IO.Path.GetTempPath()
@@ -676,7 +676,7 @@ Public Class frmOpenPDF
                 blnPreview = True
 
                 stat = GdViewer1.DisplayFromFile(OutputFilePath)
-                GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
 
             Else
                 blnTIFSaved = False
@@ -789,29 +789,27 @@ Public Class frmOpenPDF
                 'View extracted TIF
                 GdViewer1.SetLicenseNumberUpgrade("GDPICTURE_LICENSE_KEY_1", "GDPICTURE_LICENSE_KEY_2")
                 myImage.SetLicenseNumberUpgrade("GDPICTURE_LICENSE_KEY_1", "GDPICTURE_LICENSE_KEY_2")
-                ' tStatus holds the image handle that CreateGdPictureImageFromFile returns, not a
-                ' status.
-                Dim tStatus As Integer = myImage.CreateGdPictureImageFromFile(ReturnTIFFile)
+                Dim imageID As Integer = myImage.CreateGdPictureImageFromFile(ReturnTIFFile)
                 Dim iBlackCount As Double
-                iBlackCount = myImage.CountColor(tStatus, Color.Black)
+                iBlackCount = myImage.CountColor(imageID, Color.Black)
                 Dim iWhiteCount As Double
-                iWhiteCount = myImage.CountColor(tStatus, Color.White)
+                iWhiteCount = myImage.CountColor(imageID, Color.White)
                 ' An image with more black than white pixels is inverted for display only. The
                 ' file on disk is not rewritten, so the attached image may still be the uninverted
                 ' one.
                 If iBlackCount > iWhiteCount Then
-                    myImage.FxNegative(tStatus)
+                    myImage.FxNegative(imageID)
                 End If
 
                 GdViewer1.SilentMode = True
                 Dim statResult As GdPictureStatus
-                statResult = GdViewer1.DisplayFromGdPictureImage(tStatus)
+                statResult = GdViewer1.DisplayFromGdPictureImage(imageID)
                 If statResult <> GdPictureStatus.OK Then
                     MsgBox("Warning, this file cannot be displayed, but may have converted" _
                            + vbCrLf + "Please try a lower resolution")
                 End If
 
-                GdViewer1.ZoomMode = CType(3, ViewerZoomMode)
+                GdViewer1.ZoomMode = ViewerZoomMode.ZoomModeWidthViewer
                 GdViewer1.Visible = True
 
             Else
