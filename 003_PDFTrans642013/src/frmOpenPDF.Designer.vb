@@ -125,7 +125,7 @@ Partial Class frmOpenPDF
         Me.GdViewer1.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
         Me.GdViewer1.ContinuousViewMode = True
         Me.GdViewer1.Cursor = System.Windows.Forms.Cursors.Default
-        Me.GdViewer1.DisplayQuality = GdPicture.DisplayQuality.DisplayQualityHighQualityBicubic
+        Me.GdViewer1.DisplayQuality = CType(4, GdPicture.DisplayQuality)
         Me.GdViewer1.DisplayQualityAuto = False
         Me.GdViewer1.Dock = System.Windows.Forms.DockStyle.Fill
         Me.GdViewer1.DocumentAlignment = GdPicture.ViewerDocumentAlignment.DocumentAlignmentMiddleCenter
@@ -142,8 +142,8 @@ Partial Class frmOpenPDF
         Me.GdViewer1.KeepDocumentPosition = False
         Me.GdViewer1.Location = New System.Drawing.Point(0, 0)
         Me.GdViewer1.LockViewer = False
-        Me.GdViewer1.MouseButtonForMouseMode = GdPicture.MouseButton.MouseButtonLeft
-        Me.GdViewer1.MouseMode = GdPicture.ViewerMouseMode.MouseModeAreaZooming
+        Me.GdViewer1.MouseButtonForMouseMode = CType(1, GdPicture.MouseButton)
+        Me.GdViewer1.MouseMode = CType(2, GdPicture.ViewerMouseMode)
         Me.GdViewer1.MouseWheelMode = GdPicture.ViewerMouseWheelMode.MouseWheelModeZoom
         Me.GdViewer1.Name = "GdViewer1"
         Me.GdViewer1.OptimizeDrawingSpeed = False
