@@ -521,7 +521,7 @@ TryHighDensity:
     ''' <summary>
     ''' Clears blnTIFSaved before closing so that FormClosed attaches nothing.
     ''' </summary>
-    Private Sub ButtonX1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
+    Private Sub btnExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
         Cursor = Cursors.Default
         blnTIFSaved = False
         Me.Close()
@@ -532,7 +532,7 @@ TryHighDensity:
 
     End Sub
 
-    Private Sub AboutToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem1.Click
+    Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
         Dim frmAbout1 As New frmAbout1
 
         frmAbout1.ShowDialog()
