@@ -46,7 +46,7 @@ Partial Class frmOpenPDF
         Me.MenuStrip1 = New System.Windows.Forms.MenuStrip()
         Me.PurgeImagesToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.HomeToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
-        Me.AboutToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem()
+        Me.AboutToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.PictureBox2 = New System.Windows.Forms.PictureBox()
         Me.Label4 = New System.Windows.Forms.Label()
         Me.cmbResolution2 = New System.Windows.Forms.ComboBox()
@@ -334,7 +334,7 @@ Partial Class frmOpenPDF
         '
         'MenuStrip1
         '
-        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PurgeImagesToolStripMenuItem, Me.HomeToolStripMenuItem, Me.AboutToolStripMenuItem1})
+        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PurgeImagesToolStripMenuItem, Me.HomeToolStripMenuItem, Me.AboutToolStripMenuItem})
         Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
         Me.MenuStrip1.Name = "MenuStrip1"
         Me.MenuStrip1.Size = New System.Drawing.Size(640, 24)
@@ -353,11 +353,11 @@ Partial Class frmOpenPDF
         Me.HomeToolStripMenuItem.Size = New System.Drawing.Size(52, 20)
         Me.HomeToolStripMenuItem.Text = "Home"
         '
-        'AboutToolStripMenuItem1
+        'AboutToolStripMenuItem
         '
-        Me.AboutToolStripMenuItem1.Name = "AboutToolStripMenuItem1"
-        Me.AboutToolStripMenuItem1.Size = New System.Drawing.Size(52, 20)
-        Me.AboutToolStripMenuItem1.Text = "About"
+        Me.AboutToolStripMenuItem.Name = "AboutToolStripMenuItem"
+        Me.AboutToolStripMenuItem.Size = New System.Drawing.Size(52, 20)
+        Me.AboutToolStripMenuItem.Text = "About"
         '
         'PictureBox2
         '
@@ -442,7 +442,7 @@ Partial Class frmOpenPDF
     Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
     Friend WithEvents PurgeImagesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents HomeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents AboutToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AboutToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents lblPageCount As System.Windows.Forms.Label
     Friend WithEvents lblType As System.Windows.Forms.Label
     Friend WithEvents lblBlackCount As System.Windows.Forms.Label

@@ -579,7 +579,7 @@ Public Class frmOpenPDF
     End Sub
 
 
-    Private Sub ButtonX1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
+    Private Sub btnExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
         Me.Cursor = Cursors.Default
         blnTIFSaved = False
         Me.Close()
@@ -589,7 +589,7 @@ Public Class frmOpenPDF
         System.Diagnostics.Process.Start("http://www.bridavik.example/")
     End Sub
 
-    Private Sub AboutToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem1.Click
+    Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
         Dim frmVersion1 = New frmAbout1
         frmVersion1.ShowDialog()
     End Sub
