@@ -32,7 +32,7 @@ Partial Public Class frmOpenPDF
             End Try
         End If
     End Sub
-    Private Sub frmOpenPDF_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
             ' In command-line mode the work is deferred to Timer1, whose 1000 ms interval lets the

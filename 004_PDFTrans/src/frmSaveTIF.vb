@@ -9,7 +9,7 @@ Public Class frmSaveTIF
 
     End Sub
 
-    Private Sub frmSaveTIF_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         SaveFileDialog1.FileName = ""
         SaveFileDialog1.Filter = "PDF Document (*.pdf)|*.pdf"
 
