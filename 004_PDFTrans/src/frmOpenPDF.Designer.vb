@@ -360,7 +360,7 @@ Partial Class frmOpenPDF
         Me.GdViewer1.DisplayQualityAuto = False
         Me.GdViewer1.Dock = System.Windows.Forms.DockStyle.Fill
         Me.GdViewer1.DocumentAlignment = GdPicture.ViewerDocumentAlignment.DocumentAlignmentTopCenter
-        Me.GdViewer1.DocumentPosition = CType(2, GdPicture.ViewerDocumentPosition)
+        Me.GdViewer1.DocumentPosition = GdPicture.ViewerDocumentPosition.DocumentPositionMiddleCenter
         Me.GdViewer1.EnableMenu = True
         Me.GdViewer1.EnableMouseWheel = True
         Me.GdViewer1.ForceScrollBars = False
